@@ -153,6 +153,248 @@ Partial Public Class GalaxyGraphics
         Return FromFiles(New IO.FileStream(EgaHead, IO.FileMode.Open), New IO.FileStream(EgaDict, IO.FileMode.Open), New IO.FileStream(EgaGraph, IO.FileMode.Open), Settings)
     End Function
 
+    ''' <summary>
+    ''' Reads an archive laid out as ToFiles writes it, and closes the three streams. List
+    ''' position n holds chunk (range start + n): an absent chunk before the last present chunk of
+    ''' its range becomes a blank item of its size, and absent chunks after it add nothing.
+    ''' </summary>
+    Public Shared Function FromFiles(ByVal EgaHead As IO.Stream, ByVal EgaDict As IO.Stream, ByVal EgaGraph As IO.Stream, ByVal Settings As GalaxyGraphicsChunkSettings) As GalaxyGraphics
+        Dim Result As New GalaxyGraphics(Settings)
+        Dim Dict As BinaryTreeNode(Of Byte) = Compression.ReadHuffmanTree(EgaDict)
+
+        ' Little-endian entries of _HeaderEntryLength bytes. All bits set marks an absent chunk,
+        ' and the last entry is the end of the data.
+        Dim Absent As UInteger = CUInt(256 ^ Settings._HeaderEntryLength - 1)
+        Dim Offsets As New List(Of UInteger)
+        Do Until EgaHead.Position >= EgaHead.Length
+            Dim Address As UInteger = 0
+            For I = 0 To Settings._HeaderEntryLength - 1
+                Address = Address Or (CUInt(ReadByte(EgaHead)) << (8 * I))
+            Next
+            Offsets.Add(Address)
+        Loop
+
+        ' A present chunk runs to the next present entry. It starts with its decompressed length
+        ' unless the settings fix that length.
+        Dim Chunks(Math.Min(Offsets.Count - 1, Settings.EOF) - 1) As IO.MemoryStream
+        For Chunk = 0 To Chunks.Length - 1
+            If Offsets(Chunk) = Absent Then Continue For
+            Dim NextPresent As Integer = Chunk + 1
+            Do While Offsets(NextPresent) = Absent And NextPresent < Offsets.Count - 1
+                NextPresent += 1
+            Loop
+            EgaGraph.Position = Offsets(Chunk)
+            Dim Length As UInteger = Settings.DecompSize(Chunk)
+            If Length = 0 Then Length = ReadUInteger(EgaGraph)
+            Dim Packed(CInt(Offsets(NextPresent) - EgaGraph.Position) - 1) As Byte
+            EgaGraph.Read(Packed, 0, Packed.Length)
+            Chunks(Chunk) = New IO.MemoryStream
+            Compression.DecompressHuffman(New IO.MemoryStream(Packed), Dict, Length, Chunks(Chunk), True)
+            Chunks(Chunk).Position = 0
+        Next
+        EgaHead.Close()
+        EgaDict.Close()
+        EgaGraph.Close()
+
+        ' Width in bytes and height of each picture and masked picture.
+        Dim ReadSizes = Function(Table As IO.MemoryStream) As List(Of Drawing.Size)
+                            Dim Sizes As New List(Of Drawing.Size)
+                            Do While Table IsNot Nothing AndAlso Table.Position < Table.Length
+                                Sizes.Add(New Drawing.Size(ReadUShort(Table), ReadUShort(Table)))
+                            Loop
+                            Return Sizes
+                        End Function
+        Dim PictSizes = ReadSizes(Chunks(Settings.PictTable))
+        Dim MaskPictSizes = ReadSizes(Chunks(Settings.MaskPictTable))
+        Dim SpriteTable As New List(Of GalaxySprite)
+        Dim SpriteData = Chunks(Settings.SpriteTable)
+        Do While SpriteData IsNot Nothing AndAlso SpriteData.Position < SpriteData.Length
+            Dim Sprite As New GalaxySprite With {.HChunks = ReadUShort(SpriteData), .VSize = ReadUShort(SpriteData), .HOffset = ReadUShort(SpriteData), .VOffset = ReadUShort(SpriteData)}
+            Sprite.Bound = Drawing.Rectangle.FromLTRB(ReadUShort(SpriteData), ReadUShort(SpriteData), ReadUShort(SpriteData), ReadUShort(SpriteData))
+            Sprite.Flags = ReadUShort(SpriteData)
+            SpriteTable.Add(Sprite)
+        Loop
+
+        ReadRange(Chunks, Settings.FontStart, Settings.FontEnd, Result.Fonts, AddressOf ReadFont, Function(N) New GalaxyFont(New Byte(255) {}, 0))
+        ReadRange(Chunks, Settings.PicsStart, Settings.PicsEnd, Result.Pictures,
+                  Function(Data, N) ReadBitmap(Data, 0, PictSizes(N).Width * PictSizes(N).Height, PictSizes(N).Width * 8, PictSizes(N).Height),
+                  Function(N) New SixteenColorBitmap(PictSizes(N).Width * 8, PictSizes(N).Height))
+        ReadRange(Chunks, Settings.MaskPicsStart, Settings.MaskPicsEnd, Result.MaskPictures,
+                  Function(Data, N) ReadMaskedBitmap(Data, 0, MaskPictSizes(N).Width * MaskPictSizes(N).Height, MaskPictSizes(N).Width * 8, MaskPictSizes(N).Height, True),
+                  Function(N) BlankMaskedBitmap(MaskPictSizes(N).Width * 8, MaskPictSizes(N).Height, True))
+        ' A sprite's mask bit is clear where it is Masked.
+        ReadRange(Chunks, Settings.SpriteStart, Settings.SpriteEnd, Result.Sprites,
+                  Function(Data, N)
+                      SpriteTable(N).Image = ReadMaskedBitmap(Data, 0, SpriteTable(N).HChunks * SpriteTable(N).VSize, SpriteTable(N).HChunks * 8, SpriteTable(N).VSize, False)
+                      Return SpriteTable(N)
+                  End Function,
+                  Function(N)
+                      SpriteTable(N).Image = BlankMaskedBitmap(SpriteTable(N).HChunks * 8, SpriteTable(N).VSize, False)
+                      Return SpriteTable(N)
+                  End Function)
+
+        ' All 8x8 tiles share one chunk: tile t is rows 8t to 8t + 7 of each plane.
+        Dim SmallData = Chunks(Settings.SmallTiles)
+        For Tile = 0 To If(SmallData Is Nothing, 0, SmallData.Length \ 32) - 1
+            Result.SmallTiles.Add(ReadBitmap(SmallData, Tile * 8, SmallData.Length \ 4, 8, 8))
+        Next
+        Dim MaskSmallData = Chunks(Settings.MaskSmallTiles)
+        For Tile = 0 To If(MaskSmallData Is Nothing, 0, MaskSmallData.Length \ 40) - 1
+            Result.MaskSmallTiles.Add(ReadMaskedBitmap(MaskSmallData, Tile * 8, MaskSmallData.Length \ 5, 8, 8, True))
+        Next
+        ReadRange(Chunks, Settings.TileStart, Settings.TileEnd, Result.Tiles,
+                  Function(Data, N) ReadBitmap(Data, 0, 32, 16, 16), Function(N) New SixteenColorBitmap(16, 16))
+        ReadRange(Chunks, Settings.MaskTileStart, Settings.MaskTileEnd, Result.MaskTiles,
+                  Function(Data, N) ReadMaskedBitmap(Data, 0, 32, 16, 16, True), Function(N) BlankMaskedBitmap(16, 16, True))
+
+        If Settings.ExitText > 0 Then Result.ExitB800 = ReadB800(Chunks(Settings.ExitText))
+        If Settings.NoMemoryText > 0 Then Result.NoMemB800 = ReadB800(Chunks(Settings.NoMemoryText))
+        ReadRange(Chunks, Settings.TerminatorStart, Settings.TerminatorEnd, Result.Terminators, AddressOf ReadTerminator, Function(N) New GalaxyTerminator(0, 0))
+        ReadRange(Chunks, Settings.HelpStart, Settings.HelpEnd, Result.TextFiles,
+                  Function(Data, N) String.Concat(Data.ToArray.Select(Function(Character) Chr(Character))), Function(N) "")
+        ReadRange(Chunks, Settings.DemoStart, Settings.DemoEnd, Result.Demos, Function(Data, N) Data, Function(N) New IO.MemoryStream)
+        ReadRange(Chunks, Settings.UnknownStart, Settings.UnknownEnd, Result.Unknown, Function(Data, N) Data, Function(N) New IO.MemoryStream)
+        Return Result
+    End Function
+
+    ''' <summary>
+    ''' Adds the items of chunks First to Last to Target, Decode reading present chunks and Blank
+    ''' standing in for absent ones; both get the list position. A First of 0 means no range.
+    ''' </summary>
+    Private Shared Sub ReadRange(Of T)(ByVal Chunks As IO.MemoryStream(), ByVal First As Integer, ByVal Last As Integer, ByVal Target As List(Of T), ByVal Decode As Func(Of IO.MemoryStream, Integer, T), ByVal Blank As Func(Of Integer, T))
+        If First = 0 Then Exit Sub
+        Last = Math.Min(Last, Chunks.Length - 1)
+        Do While Last >= First AndAlso Chunks(Last) Is Nothing
+            Last -= 1
+        Loop
+        For Chunk = First To Last
+            Target.Add(If(Chunks(Chunk) Is Nothing, Blank(Chunk - First), Decode(Chunks(Chunk), Chunk - First)))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Sums Planes planes of Width x Height pixels, plane p counting 2^p. Plane p starts at
+    ''' Start + p * PlaneSize, rows are Width / 8 bytes and the leftmost pixel is in bit 7.
+    ''' </summary>
+    Friend Shared Function ReadPlanes(ByVal Data As IO.Stream, ByVal Start As Integer, ByVal PlaneSize As Integer, ByVal Width As Integer, ByVal Height As Integer, ByVal Planes As Integer) As Byte(,)
+        Dim Values(Width - 1, Height - 1) As Byte
+        For Plane = 0 To Planes - 1
+            Data.Position = Start + Plane * PlaneSize
+            For Y = 0 To Height - 1
+                For X = 0 To Width - 1 Step 8
+                    Dim Bits As Byte = ReadByte(Data)
+                    For Bit = 0 To 7
+                        If (Bits >> (7 - Bit)) And 1 Then Values(X + Bit, Y) += CByte(1 << Plane)
+                    Next
+                Next
+            Next
+        Next
+        Return Values
+    End Function
+
+    Private Shared Function ReadBitmap(ByVal Data As IO.Stream, ByVal Start As Integer, ByVal PlaneSize As Integer, ByVal Width As Integer, ByVal Height As Integer) As SixteenColorBitmap
+        Dim Values = ReadPlanes(Data, Start, PlaneSize, Width, Height, 4)
+        Dim Bmp As New SixteenColorBitmap(Width, Height)
+        For Y = 0 To Height - 1
+            For X = 0 To Width - 1
+                Bmp(X, Y) = Values(X, Y)
+            Next
+        Next
+        Return Bmp
+    End Function
+
+    ''' <summary>Plane 0 is the mask: Masked is MaskedWhenSet where its bit is set.</summary>
+    Private Shared Function ReadMaskedBitmap(ByVal Data As IO.Stream, ByVal Start As Integer, ByVal PlaneSize As Integer, ByVal Width As Integer, ByVal Height As Integer, ByVal MaskedWhenSet As Boolean) As MaskedSixteenColorBitmap
+        Dim Values = ReadPlanes(Data, Start, PlaneSize, Width, Height, 5)
+        Dim Bmp As New MaskedSixteenColorBitmap(Width, Height)
+        For Y = 0 To Height - 1
+            For X = 0 To Width - 1
+                Bmp(X, Y) = Values(X, Y) >> 1
+                Bmp.Masked(X, Y) = ((Values(X, Y) And 1) = 1) = MaskedWhenSet
+            Next
+        Next
+        Return Bmp
+    End Function
+
+    ''' <summary>Colour 0 with the mask bit set on every pixel.</summary>
+    Private Shared Function BlankMaskedBitmap(ByVal Width As Integer, ByVal Height As Integer, ByVal MaskedWhenSet As Boolean) As MaskedSixteenColorBitmap
+        Dim Bmp As New MaskedSixteenColorBitmap(Width, Height)
+        For Y = 0 To Height - 1
+            For X = 0 To Width - 1
+                Bmp.Masked(X, Y) = MaskedWhenSet
+            Next
+        Next
+        Return Bmp
+    End Function
+
+    ''' <summary>Height, 256 glyph offsets (0 for none), 256 widths, then the glyph rows.</summary>
+    Private Shared Function ReadFont(ByVal Data As IO.MemoryStream, ByVal N As Integer) As GalaxyFont
+        Dim Height As UShort = ReadUShort(Data)
+        Dim Offsets(255) As UShort
+        For CharID = 0 To 255
+            Offsets(CharID) = ReadUShort(Data)
+        Next
+        Dim Widths(255) As Byte
+        Data.Read(Widths, 0, 256)
+        Dim Font As New GalaxyFont(Widths, Height)
+        For CharID = 0 To 255
+            If Offsets(CharID) = 0 Then
+                Font.CharacterData(CharID) = Nothing
+                Continue For
+            End If
+            Data.Position = Offsets(CharID)
+            For Y = 0 To Height - 1
+                For X = 0 To (Widths(CharID) + 7) \ 8 * 8 - 1 Step 8
+                    Dim Bits As Byte = ReadByte(Data)
+                    For Bit = 0 To Math.Min(7, Widths(CharID) - X - 1)
+                        Font.CharacterData(CharID)(X + Bit, Y) = (Bits >> (7 - Bit)) And 1
+                    Next
+                Next
+            Next
+        Next
+        Return Font
+    End Function
+
+    ''' <summary>80 columns of a character code and an attribute byte, BackColor * 16 + ForeColor.</summary>
+    Private Shared Function ReadB800(ByVal Data As IO.MemoryStream) As GalaxyB800
+        If Data Is Nothing Then Return Nothing
+        Dim Screen As New GalaxyB800(80, CUShort(Data.Length \ 160))
+        For Y = 0 To Screen.VSize - 1
+            For X = 0 To 79
+                Dim Code As Byte = ReadByte(Data), Attribute As Byte = ReadByte(Data)
+                Screen.Data(X, Y) = New GalaxyB800.GalaxyB800Char With {.Character = Chr(Code), .BackColor = Attribute \ 16, .ForeColor = Attribute Mod 16}
+            Next
+        Next
+        Return Screen
+    End Function
+
+    ''' <summary>
+    ''' Height, width and row offsets, then each row as runs that alternate between zero and set
+    ''' pixels, starting with zero, up to 65535. Set pixels read as 1.
+    ''' </summary>
+    Private Shared Function ReadTerminator(ByVal Data As IO.MemoryStream, ByVal N As Integer) As GalaxyTerminator
+        Dim Height As UShort = ReadUShort(Data), Width As UShort = ReadUShort(Data)
+        Dim Terminator As New GalaxyTerminator(Width, Height)
+        Dim RowStarts(Height - 1) As UShort
+        For Y = 0 To Height - 1
+            RowStarts(Y) = ReadUShort(Data)
+        Next
+        For Y = 0 To Height - 1
+            Data.Position = RowStarts(Y)
+            Dim X As Integer = 0, IsSet As Boolean = False
+            Dim Run As UShort = ReadUShort(Data)
+            Do Until Run = 65535US
+                For I = 1 To Run
+                    If IsSet Then Terminator.Data(X, Y) = 1
+                    X += 1
+                Next
+                IsSet = Not IsSet
+                Run = ReadUShort(Data)
+            Loop
+        Next
+        Return Terminator
+    End Function
+
 #End Region
 #Region "Nach Datei speichern"
     Public Fonts As New List(Of GalaxyFont)
@@ -555,7 +797,7 @@ Partial Public Class GalaxyGraphics
                     Dim DifStat As Boolean = True 'TRUE => Schwarz
                     Dim X As UInt16 = 0
                     Do
-                        If Not ((Terminator.Data(X, Line - 1) = 0) = DifStat) Or X = Terminator.HSize - 1 Then
+                        If Not ((Terminator.Data(X, Line - 1) = 0) = DifStat) Then
                             DifStat = Not DifStat
                             WriteUShort(Stream, LastDif)
                             LastDif = 0
@@ -563,6 +805,7 @@ Partial Public Class GalaxyGraphics
                         X += 1
                         LastDif += 1
                     Loop While X <> Terminator.HSize
+                    WriteUShort(Stream, LastDif)
                     ' 65535 marks the end of a row.
                     WriteUShort(Stream, 65535US)
 
@@ -579,7 +822,7 @@ Partial Public Class GalaxyGraphics
             If ChunkSettings.NoMemoryText > 0 Then WriteB800(Me.NoMemB800, ChunkSettings.NoMemoryText)
 
             ChunkCounter = .HelpStart
-            For Each Text In TextFiles
+            For Each Text As String In TextFiles
                 If ChunkCounter = 0 Then Exit For
                 If ChunkCounter > .HelpEnd Then Exit For
                 Dim Stream As New IO.MemoryStream
@@ -643,9 +886,6 @@ Partial Public Class GalaxyGraphics
                     Else
                         Compression.CopyStream(Kachel, EgaGraphStream)
                     End If
-                    ' This also closes the streams the caller supplied in Demos and Unknown, so
-                    ' they cannot be read again after ToFiles.
-                    Kachel.Close()
                 End If
             Next
             ' One extra entry after the last chunk holds the total graph length, so a reader can

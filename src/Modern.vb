@@ -214,6 +214,7 @@ Public Enum NextGenGraphicsColorAdapter As Integer
     CGA
     VGA
     Mono
+    MCGA
 End Enum
 
 ''' <summary>

@@ -23,6 +23,90 @@ Public Class VortGraphics
     End Class
 #End Region
     ''' <summary>
+    ''' Reads the three files that ToFiles writes: the header of tables, the latch file (font,
+    ''' tiles, unmasked images) and the sprite file, each LZW-compressed as the header's
+    ''' compression word says.
+    ''' </summary>
+    Public Shared Function FromFiles(ByVal EgaHead As String, ByVal EgaLatch As String, ByVal EgaSprit As String) As VortGraphics
+        Dim Result As New VortGraphics
+        Dim EgahFile As New FileStream(EgaHead, FileMode.Open)
+        Dim LatchPlaneSize As UInteger = ReadUInteger(EgahFile)
+        Dim SpritePlaneSize As UInteger = ReadUInteger(EgahFile)
+        Dim UnmaskedTable As UInteger = ReadUInteger(EgahFile)
+        Dim SpriteTable As UInteger = ReadUInteger(EgahFile)
+        ' Count/offset pairs: font, the empty slot, tiles, unmasked images and sprites.
+        Dim Counts(4) As UShort, Offsets(4) As UInteger
+        For I As Integer = 0 To 4
+            Counts(I) = ReadUShort(EgahFile)
+            Offsets(I) = ReadUInteger(EgahFile)
+        Next
+        Dim CompressionLevel As UShort = ReadUShort(EgahFile)
+        Dim Unmaskeds As New List(Of UnmaskedEntry)
+        EgahFile.Position = UnmaskedTable
+        For I As Integer = 1 To Counts(3)
+            Unmaskeds.Add(New UnmaskedEntry With {.HChunks = ReadUShort(EgahFile), .VSize = ReadUShort(EgahFile), .LatchLocation = ReadUInteger(EgahFile), .Name = ReadString(EgahFile, 8)})
+        Next
+        ' Only the first of each sprite's four entries is read.
+        Dim Maskeds As New List(Of MaskedEntry)
+        For I As Integer = 0 To Counts(4) - 1
+            EgahFile.Position = SpriteTable + 128 * I
+            Dim VE As New MaskedEntry With {.HChunks = ReadUShort(EgahFile), .VSize = ReadUShort(EgahFile), .LocationOffset = ReadUShort(EgahFile), .SpritLocationBlocks = ReadUShort(EgahFile)}
+            VE.Bound = Rectangle.FromLTRB(ReadUShort(EgahFile) \ 256, ReadUShort(EgahFile) \ 256, ReadUShort(EgahFile) \ 256, ReadUShort(EgahFile) \ 256)
+            VE.Name = ReadString(EgahFile, 16)
+            Maskeds.Add(VE)
+        Next
+        EgahFile.Close()
+
+        ' A compressed file starts with its decompressed length and the LZW code bits.
+        Dim ReadData = Function(Path As String, Compressed As Boolean) As MemoryStream
+                           Dim Output As New MemoryStream
+                           Using Input As New FileStream(Path, FileMode.Open)
+                               If Compressed Then
+                                   ReadUInteger(Input)
+                                   Compression.DecompressLZW(Input, CByte(ReadUShort(Input)), Output)
+                               Else
+                                   Compression.CopyStream(Input, Output)
+                               End If
+                           End Using
+                           Return Output
+                       End Function
+        Dim Latch = ReadData(EgaLatch, CompressionLevel = 2 Or CompressionLevel = 3)
+        Dim Sprit = ReadData(EgaSprit, CompressionLevel = 1 Or CompressionLevel = 3)
+
+        Dim ReadImage = Function(Start As Long, Width As Integer, Height As Integer) As SixteenColorBitmap
+                            Dim Values = GalaxyGraphics.ReadPlanes(Latch, Start, LatchPlaneSize, Width, Height, 4)
+                            Dim Bmp As New SixteenColorBitmap(Width, Height)
+                            For Y As Integer = 0 To Height - 1
+                                For X As Integer = 0 To Width - 1
+                                    Bmp(X, Y) = Values(X, Y)
+                                Next
+                            Next
+                            Return Bmp
+                        End Function
+        For I As Integer = 0 To Counts(0) - 1
+            Result.Font.Add(ReadImage(Offsets(0) + I * 8, 8, 8))
+        Next
+        For I As Integer = 0 To Counts(2) - 1
+            Result.Tiles.Add(ReadImage(Offsets(2) + I * 32, 16, 16))
+        Next
+        For Each VE As UnmaskedEntry In Unmaskeds
+            Result.Unmasked.Add(New VortImage With {.Image = ReadImage(Offsets(3) + VE.LatchLocation, VE.HChunks * 8, VE.VSize), .Name = VE.Name})
+        Next
+        ' Plane 4 of the sprite data is the mask.
+        For Each VE As MaskedEntry In Maskeds
+            Dim Values = GalaxyGraphics.ReadPlanes(Sprit, VE.SpritLocationBlocks * 16, SpritePlaneSize, VE.HChunks * 8, VE.VSize, 5)
+            Dim Bmp As New MaskedSixteenColorBitmap(VE.HChunks * 8, VE.VSize)
+            For Y As Integer = 0 To VE.VSize - 1
+                For X As Integer = 0 To VE.HChunks * 8 - 1
+                    Bmp(X, Y) = Values(X, Y) And 15
+                    Bmp.Masked(X, Y) = Values(X, Y) > 15
+                Next
+            Next
+            Result.Sprites.Add(New VortSprite With {.Image = Bmp, .Bound = VE.Bound, .Name = VE.Name})
+        Next
+        Return Result
+    End Function
+    ''' <summary>
     ''' Writes three files, overwriting any that exist: a header of tables, the latch file (font,
     ''' tiles, unmasked images) and the sprite file. CompressionLevel 2 or 3 LZW-compresses the
     ''' latch file, 1 or 3 the sprite file, and 0 writes both raw.
