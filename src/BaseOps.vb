@@ -87,6 +87,6 @@ Public Module BaseOps
 
     ''' <summary>Value rounded up to the next multiple of Multiple.</summary>
     Public Function MultipleRoundUp(Value As Integer, Multiple As Integer) As Integer
-        Return (Value + Multiple - 1) \ Multiple * Multiple
+        Return ((Value + Multiple - 1) \ Multiple) * Multiple
     End Function
 End Module
