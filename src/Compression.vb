@@ -385,7 +385,7 @@ Public Module Compression
         Dim CompSeq As New Queue(Of Byte)
         Do Until Data.Position = Data.Length
             Dim CurrByte As Byte = Data.ReadByte
-            For Each BniArr As BinaryTreeNode(Of Byte).ChildSide In Dictionary(CurrByte)
+            For Each BniArr As BinaryTreeNode(Of Byte).ChildSide In Dictionary(ReverseBits(CurrByte))
                 CompSeq.Enqueue(BniArr)
             Next BniArr
         Loop

@@ -47,7 +47,7 @@ Public Class DreamsLevels
         If TileInfoSettings IsNot Nothing And MapHead.Position < MapHead.Length Then RetLevels.Tileinfo = GalaxyTiles.FromFile(MapHead, TileInfoSettings)
         MapHead.Close()
         GameMaps.Position = 0
-        If ReadString(GameMaps, 8) = "BriberiaRSA" Then
+        If ReadString(GameMaps, 8) = "Briberia" Then
             RetLevels.VmSigner = ReadVarlenString(GameMaps)
             Dim SignedHash(127) As Byte
             GameMaps.Read(SignedHash, 0, 128)
@@ -159,11 +159,11 @@ Public Class DreamsLevels
                     Next
                     PreRLEW.Position = 0
                     Dim FRLEWdat As New IO.MemoryStream
+                    WriteUShort(FRLEWdat, CUShort(PreRLEW.Length))
                     Compression.CompressRLEW(PreRLEW, &HABCD, FRLEWdat)
                     FRLEWdat.Position = 0
                     NewEntry.Location(i) = CUInt(GameMapsStream.Position)
-                    WriteUShort(GameMapsStream, CUShort(FRLEWdat.Length + 2))
-                    WriteUShort(GameMapsStream, CUShort(PreRLEW.Length))
+                    WriteUShort(GameMapsStream, CUShort(FRLEWdat.Length))
                     PreRLEW.Close()
                     If Not RecompressDict Is RecommendedRecompressDict Or ExplicitCompression Then
                         Compression.CompressHuffman(FRLEWdat, LinearDict, GameMapsStream)

@@ -43,9 +43,9 @@ Public Class GalaxyLevels
         'Galaxy, Angelfire, and Bio Menace have just the " FLEEXY " header.
         GameMaps.Position = 0
         Dim Header As String = BaseOps.ReadString(GameMaps, 8)
-        Dim GalaxyHeader As Boolean = (Header = " FLEEXY ") Or (Header Like "TOMv????") Or (Header = "BriberiaRSA") Or (Header = "TED5v1.0")
+        Dim GalaxyHeader As Boolean = (Header = " FLEEXY ") Or (Header Like "TOMv????") Or (Header = "Briberia") Or (Header = "TED5v1.0")
 
-        If Header = "BriberiaRSA" Then
+        If Header = "Briberia" Then
             Result.VmSigner = BaseOps.ReadVarlenString(GameMaps)
             Dim Signature(127) As Byte
             GameMaps.Read(Signature, 0, 128)

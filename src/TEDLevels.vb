@@ -410,7 +410,7 @@ Public Class TedLevels
 
                     LevelPlane.Close()
 
-                    le.Location(p) = l0
+                    le.Location(p) = l0 - 2
                     le.Length(p) = Maptemp.Position - l0
                 Next
 
