@@ -50,7 +50,7 @@ Public Class VortLevel
     End Function
     Public Sub ToFile(ByVal FullPath As String, Optional ByVal UseRLEW As Boolean = True)
         Dim F As New FileStream(FullPath, FileMode.Create)
-        Dim PSize As UShort = CUShort(MultipleRoundUp(CUShort(Me.W * Me.H), 16) * 2)
+        Dim PSize As UShort = CUShort(MultipleRoundUp(2 * Me.W * Me.H, 16))
         Dim M As New MemoryStream
         M.Position = 0
         Dim FSize As Integer = 32 + (2 * PSize)
