@@ -223,7 +223,7 @@ Public Class NextGenGraphics
             ' written unchanged.
             If CurrentSpriteData.Image Is Nothing Then Continue For
             Dim SprData As New MemoryStream
-            ColorsToBinary(BitmapToColors(CurrentSpriteData.Image, Settings.Adapter, Settings.GetRequiresPlaneShuffle, True), Settings.GetBitsPerPixel, True, Settings.GetRequiresPlaneShuffle, SprData)
+            ColorsToBinary(BitmapToColors(CurrentSpriteData.Image, Settings.Adapter, Not Settings.GetRequiresPlaneShuffle, True), Settings.GetBitsPerPixel, True, Settings.GetRequiresPlaneShuffle, SprData)
             RawChunks(SprEntry.Key) = SprData
         Next
 
@@ -243,7 +243,7 @@ Public Class NextGenGraphics
                 If Pictures.ContainsKey(ID) Then
                     Dim Bitmap = Pictures(ID)
                     Dim Bmp As New MemoryStream
-                    ColorsToBinary(BitmapToColors(Bitmap, Settings.Adapter, Settings.GetRequiresPlaneShuffle, Mask), Settings.GetBitsPerPixel, Mask, Settings.GetRequiresPlaneShuffle, Bmp)
+                    ColorsToBinary(BitmapToColors(Bitmap, Settings.Adapter, Not Settings.GetRequiresPlaneShuffle, Mask), Settings.GetBitsPerPixel, Mask, Settings.GetRequiresPlaneShuffle, Bmp)
 
                     RawChunks(ID) = Bmp
                 End If
@@ -312,7 +312,7 @@ Public Class NextGenGraphics
             Dim RequirePlaneShuffle = Settings.GetRequiresPlaneShuffle
             For Each Entry In SmallMaskTiles
                 SmMskTD.Position = Entry.Key * TileSize
-                ColorsToBinary(BitmapToColors(Entry.Value, Settings.Adapter, RequirePlaneShuffle, True), Settings.GetBitsPerPixel, True, Settings.GetRequiresPlaneShuffle, SmMskTD)
+                ColorsToBinary(BitmapToColors(Entry.Value, Settings.Adapter, Not RequirePlaneShuffle, True), Settings.GetBitsPerPixel, True, Settings.GetRequiresPlaneShuffle, SmMskTD)
             Next
             RawChunks(Settings.SmallMaskTilesChunk) = SmMskTD
         End If
@@ -742,17 +742,18 @@ Public Class NextGenGraphics
                 Next
             Next
         Else
-            For PlaneId = If(Masked, 1, 0) To 0 Step -1
+            For PlaneId = 0 To If(Masked, 1, 0)
                 For Y = 0 To Colors.GetLength(1) - 1
-                    For BWrite = 0 To (Colors.GetLength(0) \ ColorBpp) - 1
+                    For BWrite = 0 To (Colors.GetLength(0) * ColorBpp + 7) \ 8 - 1
                         Dim Bfr As Byte = 0
-                        For PixelX = 0 To ColorBpp - 1
-                            If PlaneId = 1 Then
-                                Bfr += CByte(Colors(BWrite * 8 + PixelX, Y) >> (ColorBpp And &H7))
-                            Else
-                                Bfr += Colors(BWrite * 8 + PixelX, Y) Mod (2 ^ ColorBpp)
-                            End If
+                        For PixelX = BWrite * (8 \ ColorBpp) To (BWrite + 1) * (8 \ ColorBpp) - 1
                             Bfr <<= ColorBpp And &H7
+                            If PixelX >= Colors.GetLength(0) Then Continue For
+                            If PlaneId = 1 Then
+                                Bfr += CByte(Colors(PixelX, Y) >> (ColorBpp And &H7))
+                            Else
+                                Bfr += Colors(PixelX, Y) Mod (2 ^ ColorBpp)
+                            End If
                         Next
                         Output.WriteByte(Bfr)
                     Next
@@ -784,6 +785,7 @@ Public Class NextGenGraphics
     Public Sub WriteOutChunk(Chunk As Integer, Filename As String)
         Using TW As New StreamWriter(Filename, False)
             Dim Chk = DecompressChunk(Chunk)
+            Chk.Position = 0
             While Chk.Position <> Chk.Length
                 TW.Write(Convert.ToString(Chk.ReadByte, 2).PadLeft(8, "0"c) + " ")
             End While
