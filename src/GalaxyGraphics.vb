@@ -344,7 +344,7 @@ Partial Public Class GalaxyGraphics
             End If
             Data.Position = Offsets(CharID)
             For Y = 0 To Height - 1
-                For X = 0 To (Widths(CharID) + 7) \ 8 * 8 - 1 Step 8
+                For X = 0 To Widths(CharID) - 1 Step 8
                     Dim Bits As Byte = ReadByte(Data)
                     For Bit = 0 To Math.Min(7, Widths(CharID) - X - 1)
                         Font.CharacterData(CharID)(X + Bit, Y) = (Bits >> (7 - Bit)) And 1
