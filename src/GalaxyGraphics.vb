@@ -292,7 +292,7 @@ Partial Public Class GalaxyGraphics
         Return Values
     End Function
 
-    Private Shared Function ReadBitmap(ByVal Data As IO.Stream, ByVal Start As Integer, ByVal PlaneSize As Integer, ByVal Width As Integer, ByVal Height As Integer) As SixteenColorBitmap
+    Friend Shared Function ReadBitmap(ByVal Data As IO.Stream, ByVal Start As Integer, ByVal PlaneSize As Integer, ByVal Width As Integer, ByVal Height As Integer) As SixteenColorBitmap
         Dim Values = ReadPlanes(Data, Start, PlaneSize, Width, Height, 4)
         Dim Bmp As New SixteenColorBitmap(Width, Height)
         For Y = 0 To Height - 1

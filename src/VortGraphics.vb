@@ -73,16 +73,7 @@ Public Class VortGraphics
         Dim Latch = ReadData(EgaLatch, CompressionLevel = 2 Or CompressionLevel = 3)
         Dim Sprit = ReadData(EgaSprit, CompressionLevel = 1 Or CompressionLevel = 3)
 
-        Dim ReadImage = Function(Start As Long, Width As Integer, Height As Integer) As SixteenColorBitmap
-                            Dim Values = GalaxyGraphics.ReadPlanes(Latch, Start, LatchPlaneSize, Width, Height, 4)
-                            Dim Bmp As New SixteenColorBitmap(Width, Height)
-                            For Y As Integer = 0 To Height - 1
-                                For X As Integer = 0 To Width - 1
-                                    Bmp(X, Y) = Values(X, Y)
-                                Next
-                            Next
-                            Return Bmp
-                        End Function
+        Dim ReadImage = Function(Start As Long, Width As Integer, Height As Integer) GalaxyGraphics.ReadBitmap(Latch, Start, LatchPlaneSize, Width, Height)
         For I As Integer = 0 To Counts(0) - 1
             Result.Font.Add(ReadImage(Offsets(0) + I * 8, 8, 8))
         Next
