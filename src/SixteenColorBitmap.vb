@@ -1,15 +1,11 @@
-Imports System.Drawing
-
 ''' <summary>
 ''' An image whose pixels are the 16 EGA colours, 0 to 15.
 ''' </summary>
 Public Class SixteenColorBitmap
-    ''' <summary>The 16 standard EGA colours, by colour number.</summary>
-    Private Shared ReadOnly Palette As Color() = {
-        Color.FromArgb(0, 0, 0), Color.FromArgb(0, 0, &HAA), Color.FromArgb(0, &HAA, 0), Color.FromArgb(0, &HAA, &HAA),
-        Color.FromArgb(&HAA, 0, 0), Color.FromArgb(&HAA, 0, &HAA), Color.FromArgb(&HAA, &H55, 0), Color.FromArgb(&HAA, &HAA, &HAA),
-        Color.FromArgb(&H55, &H55, &H55), Color.FromArgb(&H55, &H55, &HFF), Color.FromArgb(&H55, &HFF, &H55), Color.FromArgb(&H55, &HFF, &HFF),
-        Color.FromArgb(&HFF, &H55, &H55), Color.FromArgb(&HFF, &H55, &HFF), Color.FromArgb(&HFF, &HFF, &H55), Color.FromArgb(&HFF, &HFF, &HFF)}
+    ''' <summary>The 16 standard EGA colours as RGB, by colour number.</summary>
+    Private Shared ReadOnly Palette As Integer() = {
+        &H0, &HAA, &HAA00, &HAAAA, &HAA0000, &HAA00AA, &HAA5500, &HAAAAAA,
+        &H555555, &H5555FF, &H55FF55, &H55FFFF, &HFF5555, &HFF55FF, &HFFFF55, &HFFFFFF}
 
     Private ReadOnly Pixels(,) As Byte
 
@@ -40,13 +36,13 @@ Public Class SixteenColorBitmap
 
     ''' <summary>Saves the image as a .bmp file in the EGA colours.</summary>
     Public Sub ToFile(ByVal Path As String)
-        Using Bmp As New Bitmap(Width, Height)
+        Using Bmp As New Drawing.Bitmap(Width, Height)
             For Y = 0 To Height - 1
                 For X = 0 To Width - 1
-                    Bmp.SetPixel(X, Y, Palette(Pixels(X, Y)))
+                    Bmp.SetPixel(X, Y, Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(Palette(Pixels(X, Y)))))
                 Next
             Next
-            Bmp.Save(Path, Imaging.ImageFormat.Bmp)
+            Bmp.Save(Path, Drawing.Imaging.ImageFormat.Bmp)
         End Using
     End Sub
 End Class

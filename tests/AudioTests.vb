@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class AudioTests
     Private ReadOnly Folder As String = NewFolder()
 

@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class CompressionTests
     Private Delegate Sub Coder(Input As IO.Stream, Output As IO.Stream)
 

@@ -1,6 +1,3 @@
-Imports System.Drawing
-Imports Xunit
-
 Public Class GalaxyGraphicsTests
     Private ReadOnly Folder As String = NewFolder()
 

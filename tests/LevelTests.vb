@@ -1,6 +1,3 @@
-Imports System.Security.Cryptography
-Imports Xunit
-
 Public Class LevelTests
     Private ReadOnly Folder As String = NewFolder()
 

@@ -1,6 +1,3 @@
-Imports System.Drawing
-Imports Xunit
-
 Public Class NextGenGraphicsTests
     Private Shared Function Settings(Adapter As NextGenGraphicsColorAdapter) As NextGenGraphicsChunkSettings
         Dim Result As New NextGenGraphicsChunkSettings With {.Adapter = Adapter, .PictStart = 3, .PictEnd = 4, .MaskPictStart = 5, .SpriteStart = 6,

@@ -1,6 +1,3 @@
-Imports System.Drawing
-Imports Xunit
-
 ' Tester.Main runs in a folder of its own, and the current folder belongs to the whole process.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class TesterTests
     <Fact>
     Public Sub MainExportsEveryMaskedTileAndSpriteOfTheEpisode4Archive()

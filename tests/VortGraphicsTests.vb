@@ -1,6 +1,3 @@
-Imports System.Drawing
-Imports Xunit
-
 Public Class VortGraphicsTests
     <Theory>
     <InlineData(0)>
