@@ -286,11 +286,11 @@ Public Module Compression
     Friend RecommendedHuffmanRecompressDictStorer As BinaryTreeNode(Of Byte)
 
     ''' <summary>Creates/gets the recommended Huffmann recompression dictionary.</summary>
-    ''' <returns>A 256-value fully balanced Huffman dictionary.</returns>
+    ''' <returns>A 256-value fully balanced Huffman dictionary in which each byte's code is its own eight bits, lowest first, so data packed with it is stored unchanged.</returns>
     Friend Function GenRecommendedHuffmanRecompressDict() As BinaryTreeNode(Of Byte)
         Dim MkBTN As Func(Of Byte, Byte, BinaryTreeNode(Of Byte)) = Function(Depth As Byte, StartID As Byte) As BinaryTreeNode(Of Byte)
                                                                         If Depth = 0 Then
-                                                                            Return New BinaryTreeNode(Of Byte)(StartID)
+                                                                            Return New BinaryTreeNode(Of Byte)(ReverseBits(StartID))
                                                                         Else
                                                                             Dim ChildNodes(1) As BinaryTreeNode(Of Byte)
                                                                             For i As Integer = 0 To 1
@@ -345,7 +345,7 @@ Public Module Compression
                                                                      NodeCache(CurrElementLoc) = CurrElementArr
                                                                      For i As Integer = 0 To 1
                                                                          If CurrNode(i).HasValue Then
-                                                                             CurrElementArr(i) = ReverseBits(CurrNode(i).Value)
+                                                                             CurrElementArr(i) = CurrNode(i).Value
                                                                          Else : CurrElementArr(i) = WriteBTN(CurrNode(i)) + 256
                                                                          End If
                                                                      Next i
@@ -385,7 +385,7 @@ Public Module Compression
         Dim CompSeq As New Queue(Of Byte)
         Do Until Data.Position = Data.Length
             Dim CurrByte As Byte = Data.ReadByte
-            For Each BniArr As BinaryTreeNode(Of Byte).ChildSide In Dictionary(ReverseBits(CurrByte))
+            For Each BniArr As BinaryTreeNode(Of Byte).ChildSide In Dictionary(CurrByte)
                 CompSeq.Enqueue(BniArr)
             Next BniArr
         Loop

@@ -344,9 +344,9 @@ Public Class NextGenGraphics
                 CurrentStream = RawCompChunks(ChunkId).Item1
             End If
 
-            ' Mirrors reading: the length prefix is written only where the settings give no fixed
-            ' length.
-            If Settings.GetDecompLength(ChunkId) = 0 Then WriteUInteger(Graph, CurrentStream.Length)
+            ' Mirrors reading: the decompressed length, also of a chunk still held compressed, is
+            ' written first only where the settings give no fixed length.
+            If Settings.GetDecompLength(ChunkId) = 0 Then WriteUInteger(Graph, If(RawChunks.ContainsKey(ChunkId), CurrentStream.Length, RawCompChunks(ChunkId).Item2))
             CurrentStream.Position = 0
             Compression.CopyStream(CurrentStream, Graph)
             ' Rewound so that the cached stream can still be read or saved again.

@@ -70,6 +70,7 @@ Public Class CompressionTests
         Dim Small = Data.Select(Function(B) CByte(B Mod 8)).ToArray
         Dim Packed = Run(Sub(I, O) Compression.CompressHuffman(I, Compression.HuffmanLinearDictionary(Tree), O), Small)
         Assert.Equal(Small, Decompress(Packed, WrittenDictionary(Tree), Small.Length))
+        Assert.Equal(Small, Decompress(Packed, Tree, Small.Length))
     End Sub
 
     <Fact>

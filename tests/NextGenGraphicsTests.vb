@@ -48,6 +48,10 @@ Public Class NextGenGraphicsTests
         Saved.RawData(13) = {CByte(1), 0, 255}
 
         Dim Loaded = Resaved(Saved)
+        ' Saved again straight after loading, the chunks still held compressed are written as read.
+        Dim Untouched = Resaved(Resaved(Saved))
+        Assert.Equal("Hello", Untouched.Text(12))
+        AssertSame(Saved.Tile(10), Untouched.Tile(10))
         AssertSame(Saved.Picture(3), Loaded.Picture(3))
         AssertSame(Saved.Picture(5), Loaded.Picture(5))
         Assert.Equal((2US, 3US, 4US, 5US, Rectangle.FromLTRB(1, 0, 7, 2), NextGenSpriteShifts.Smooth),
