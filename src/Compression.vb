@@ -1,13 +1,11 @@
 Public Module Compression
 
 #Region "ByteOps"
-    ''' <summary>Copies all bytes from one stream to another.</summary>
+    ''' <summary>Copies the bytes from the input stream's position to its end to another stream.</summary>
     ''' <param name="Input">The stream to copy bytes from.</param>
     ''' <param name="Output">The stream to copy bytes to.</param>
     Public Sub CopyStream(Input As IO.Stream, Output As IO.Stream)
-        Dim Buffer(Input.Length - 1) As Byte
-        Input.Read(Buffer, 0, Buffer.Length)
-        Output.Write(Buffer, 0, Buffer.Length)
+        Input.CopyTo(Output)
     End Sub
 
     ''' <summary>Compresses a stream to a byte-based RLE format using the given flag. Runs are stored as the flag, the run length and the repeated byte.</summary>
@@ -62,7 +60,7 @@ Public Module Compression
         Do
             Dim CurrWord As UInt16 = ReadUShort(Data)
             Dim Count As UInt16 = 0
-            Do Until (Data.Position = Data.Length)
+            Do Until (Data.Position = Data.Length) Or Count = 65534
                 If ReadUShort(Data) <> CurrWord Then
                     Data.Position -= 2
                     Exit Do
@@ -264,6 +262,10 @@ Public Module Compression
                 Output.Position = SrcPos
                 Dim Buffer(2 * CurrWordBytes(0) - 1) As Byte
                 Output.Read(Buffer, 0, CInt(Math.Min(CLng(2 * CurrWordBytes(0)), CurrPos - SrcPos)))
+                ' A run longer than its distance back repeats the words it has just copied.
+                For i As Long = CurrPos - SrcPos To Buffer.Length - 1
+                    Buffer(i) = Buffer(i - (CurrPos - SrcPos))
+                Next i
                 Output.Position = CurrPos
                 Output.Write(Buffer, 0, 2 * CurrWordBytes(0))
             ElseIf CurrWordBytes(1) = 168 Then
@@ -273,6 +275,10 @@ Public Module Compression
                 Output.Position = SrcPos
                 Dim Buffer(2 * CurrWordBytes(0) - 1) As Byte
                 Output.Read(Buffer, 0, CInt(Math.Min(CLng(2 * CurrWordBytes(0)), CurrPos - SrcPos)))
+                ' A run longer than its distance back repeats the words it has just copied.
+                For i As Long = CurrPos - SrcPos To Buffer.Length - 1
+                    Buffer(i) = Buffer(i - (CurrPos - SrcPos))
+                Next i
                 Output.Position = CurrPos
                 Output.Write(Buffer, 0, 2 * CurrWordBytes(0))
             Else

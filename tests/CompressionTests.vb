@@ -22,6 +22,9 @@ Public Class CompressionTests
         Dim Packed = Run(Sub(I, O) Compression.CompressRLEW(I, &HABCD, O), Data)
         Assert.True(Packed.Length < Data.Length)
         Assert.Equal(Data, Run(Sub(I, O) Compression.DecompressRLEW(I, &HABCD, O), Packed))
+        ' More equal words than one count can hold.
+        Dim LongRun = Enumerable.Repeat(CByte(7), 2 * 70000).ToArray
+        Assert.Equal(LongRun, Run(Sub(I, O) Compression.DecompressRLEW(I, &HABCD, O), Run(Sub(I, O) Compression.CompressRLEW(I, &HABCD, O), LongRun)))
     End Sub
 
     <Fact>
@@ -38,9 +41,24 @@ Public Class CompressionTests
     End Sub
 
     <Fact>
+    Public Sub CarmackCopiesLongerThanTheirDistanceRepeatTheWords()
+        ' Words 1 and 2, then three words from two back, then six words from word 0.
+        Assert.Equal({CByte(1), 0, 2, 0, 1, 0, 2, 0, 1, 0, 1, 0, 2, 0, 1, 0, 2, 0, 1, 0, 1, 0},
+                     Run(AddressOf Compression.DecompressCarmack, {1, 0, 2, 0, 3, &HA7, 2, 6, &HA8, 0, 0}))
+    End Sub
+
+    <Fact>
     Public Sub CarmackCopyFromBeforeTheStartThrows()
         ' Word A7 02 asks for two words from 5 words back, with only one written.
         Assert.Throws(Of IO.InvalidDataException)(Sub() Run(AddressOf Compression.DecompressCarmack, {1, 0, 2, &HA7, 5}))
+    End Sub
+
+    <Fact>
+    Public Sub CopyStreamCopiesFromThePositionToTheEnd()
+        Dim Input As New IO.MemoryStream({CByte(1), 2, 3}) With {.Position = 1}
+        Dim Output As New IO.MemoryStream
+        Compression.CopyStream(Input, Output)
+        Assert.Equal({CByte(2), 3}, Output.ToArray)
     End Sub
 
     Private Shared Function WrittenDictionary(Tree As BinaryTreeNode(Of Byte)) As BinaryTreeNode(Of Byte)
