@@ -11,7 +11,7 @@ Public Class GalaxyFont
         'Forcibly init character data array
         Dim NewCharData(255)(,) As Byte
         For CharID As Integer = 0 To 255
-            Dim NewArray(Widths(CharID), Height - 1) As Byte
+            Dim NewArray(Widths(CharID) - 1, Height - 1) As Byte
             NewCharData(CharID) = NewArray
         Next
         CharacterData = NewCharData 'Take completed result

@@ -73,7 +73,7 @@ Partial Public Class GalaxyGraphics
 					X.DemoEnd = 4750
 					X.UnknownStart = 4751
 					X.UnknownEnd = 4752
-					X.EOF = 4752
+					X.EOF = 4753
 					X._SmallUnmaskedChunkLength = 3328
 					X._SmallMaskedChunkLength = 800
 				Case GalaxyGraphics.Episode.AliensAteBabysitter
@@ -495,7 +495,7 @@ Partial Public Class GalaxyGraphics
                             For X = 1 To Math.Ceiling(Font.HSize(CharCounter - 1) / 8)
                                 Dim Nummer As Byte = 0
                                 For Sub_X = 7 To 0 Step -1
-                                    If (X - 1) * 8 + (7 - Sub_X) > Font.HSize(CharCounter - 1) Then Exit For
+                                    If (X - 1) * 8 + (7 - Sub_X) >= Font.HSize(CharCounter - 1) Then Exit For
                                     Nummer += Font.CharacterData(CharCounter - 1)((X - 1) * 8 + (7 - Sub_X), Y - 1) * 2 ^ Sub_X
                                 Next
                                 Stream.WriteByte(Nummer)

@@ -53,7 +53,7 @@ Public Class GalaxyGraphicsTests
             G.Terminators.Add(Terminator)
             G.TextFiles.AddRange({"Help page" & vbLf & "two", "~"})
             G.Demos.Add(New IO.MemoryStream({CByte(1), 2, 3}))
-            G.Unknown.Add(New IO.MemoryStream({CByte(255)}))
+            G.Unknown.AddRange({New IO.MemoryStream({CByte(255)}), New IO.MemoryStream({CByte(254), 0})})
         End If
         Return G
     End Function
