@@ -41,7 +41,7 @@ Public Class AdlibSound
             Result.Octave = BaseOps.ReadByte(Stream)
             If Length > Stream.Length - Stream.Position Then Throw New IO.EndOfStreamException()
         Else
-            Length = Stream.Length
+            Length = Stream.Length - Stream.Position
         End If
 
         'Read data

@@ -17,7 +17,7 @@ Public Class ImfSound
         If FromChunk Then
             MaxID = BaseOps.ReadUShort(Stream) / 4
         Else
-            MaxID = Stream.Length / 4
+            MaxID = (Stream.Length - Stream.Position) / 4
         End If
 
         'Read data

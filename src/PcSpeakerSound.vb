@@ -58,7 +58,7 @@ Public Class PcSpeakerSound
             Result.Priority = BaseOps.ReadUShort(Stream)
             If Length > Stream.Length - Stream.Position Then Throw New IO.EndOfStreamException()
         Else
-            Length = Stream.Length
+            Length = Stream.Length - Stream.Position
         End If
 
         'Read data

@@ -66,6 +66,9 @@ Public Class AudioTests
         Dim Song = ImfSound.Load(New IO.MemoryStream(Saved(AddressOf Imf().Save, False)), False)
         Assert.Equal(Saved(AddressOf Imf().Save, False), Saved(AddressOf Song.Save, False))
         Assert.Equal(300, Song.Instructions(0).Delay)
+        ' Sound data that starts after other bytes of the stream.
+        Dim Behind As New IO.MemoryStream({CByte(9)}.Concat(Saved(AddressOf PcSpeaker().Save, False)).ToArray) With {.Position = 1}
+        Assert.Equal(PcSpeaker().InvFreqData, PcSpeakerSound.Load(Behind, False).InvFreqData)
     End Sub
 
     <Fact>
