@@ -589,6 +589,7 @@ Public Class NextGenGraphics
             If Texts.ContainsKey(Chunk) Then Return Texts(Chunk)
             Dim TextData = DecompressChunk(Chunk)
             Dim Txt = ReadString(TextData, CType(TextData.Length, UInteger))
+            TextData.Position = 0
             Texts.Add(Chunk, Txt)
             Return Txt
         End Get
@@ -607,6 +608,7 @@ Public Class NextGenGraphics
             Dim Decompressed = DecompressChunk(Chunk)
             Dim ChunkBuffer(Decompressed.Length - 1) As Byte
             Decompressed.Read(ChunkBuffer, 0, ChunkBuffer.Length)
+            Decompressed.Position = 0
             MiscData.Add(Chunk, ChunkBuffer)
             Return ChunkBuffer
         End Get
@@ -789,6 +791,8 @@ Public Class NextGenGraphics
             While Chk.Position <> Chk.Length
                 TW.Write(Convert.ToString(Chk.ReadByte, 2).PadLeft(8, "0"c) + " ")
             End While
+            ' Rewound for the next reader of the shared chunk stream.
+            Chk.Position = 0
         End Using
     End Sub
 

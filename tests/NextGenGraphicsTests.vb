@@ -79,6 +79,8 @@ Public Class NextGenGraphicsTests
         Dim Dump = IO.Path.Combine(NewFolder(), "chunk12.txt")
         Loaded.WriteOutChunk(12, Dump)
         Assert.Equal("01001000 01101001 ", IO.File.ReadAllText(Dump))
+        ' And the chunk reads whole after the dump.
+        Assert.Equal({CByte(72), 105}, Loaded.RawData(12))
     End Sub
 
     <Fact>
