@@ -21,7 +21,9 @@ Public Class DreamsLevels
         End Get
     End Property
     Public Shared Function FromFiles(GameMaps As String, MapHead As String, MapDict As String, Optional TileInfoSettings As GalaxyGraphicsChunkSettings = Nothing) As DreamsLevels
-        Return FromFiles(New IO.FileStream(GameMaps, IO.FileMode.Open), New IO.FileStream(MapHead, IO.FileMode.Open), New IO.FileStream(MapDict, IO.FileMode.Open), TileInfoSettings)
+        Using GameMapsFile As New IO.FileStream(GameMaps, IO.FileMode.Open, IO.FileAccess.Read), MapHeadFile As New IO.FileStream(MapHead, IO.FileMode.Open, IO.FileAccess.Read), MapDictFile As New IO.FileStream(MapDict, IO.FileMode.Open, IO.FileAccess.Read)
+            Return FromFiles(GameMapsFile, MapHeadFile, MapDictFile, TileInfoSettings)
+        End Using
     End Function
     Public Shared Function FromFiles(GameMaps As IO.Stream, MapHead As IO.Stream, MapDict As IO.Stream, Optional TileInfoSettings As GalaxyGraphicsChunkSettings = Nothing) As DreamsLevels
         Dim RetLevels As New DreamsLevels

@@ -6,19 +6,10 @@ Public Class GalaxyAudio
     Private ReadOnly AdlibSounds As New Dictionary(Of Integer, AdlibSound)
     Private ReadOnly ImfSounds As New Dictionary(Of Integer, ImfSound)
     Public Shared Function FromFiles(Audio As String, AudioHed As String, Settings As GalaxyAudioChunkSettings, Optional AudioDct As String = "") As GalaxyAudio
-        Dim AudioPtr As New IO.FileStream(Audio, IO.FileMode.Open)
-        Dim AudioHedPtr As New IO.FileStream(AudioHed, IO.FileMode.Open)
-        Dim AudioDctPtr As IO.FileStream
-        If AudioDct <> "" Then
-            AudioDctPtr = New IO.FileStream(AudioDct, IO.FileMode.Open)
-        Else
-            AudioDctPtr = Nothing
-        End If
-        Dim RetAudio = FromFiles(AudioPtr, AudioHedPtr, AudioDctPtr, Settings)
-        AudioPtr.Dispose()
-        AudioHedPtr.Dispose()
-        If AudioDctPtr IsNot Nothing Then AudioDctPtr.Dispose()
-        Return RetAudio
+        Using AudioPtr As New IO.FileStream(Audio, IO.FileMode.Open, IO.FileAccess.Read), AudioHedPtr As New IO.FileStream(AudioHed, IO.FileMode.Open, IO.FileAccess.Read),
+              AudioDctPtr As IO.FileStream = If(AudioDct <> "", New IO.FileStream(AudioDct, IO.FileMode.Open, IO.FileAccess.Read), Nothing)
+            Return FromFiles(AudioPtr, AudioHedPtr, AudioDctPtr, Settings)
+        End Using
     End Function
     Public Shared Function FromFiles(Audio As IO.Stream, AudioHed As IO.Stream, AudioDct As IO.Stream, Settings As GalaxyAudioChunkSettings) As GalaxyAudio
         Dim RetAudio As New GalaxyAudio

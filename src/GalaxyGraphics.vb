@@ -150,7 +150,9 @@ Partial Public Class GalaxyGraphics
 #Region "In Datei laden"
     Public Shared Function FromFiles(ByVal EgaHead As String, ByVal EgaDict As String, ByVal EgaGraph As String, ByVal Settings As GalaxyGraphicsChunkSettings) As GalaxyGraphics
         ' FileMode.Open requires all three files to exist.
-        Return FromFiles(New IO.FileStream(EgaHead, IO.FileMode.Open), New IO.FileStream(EgaDict, IO.FileMode.Open), New IO.FileStream(EgaGraph, IO.FileMode.Open), Settings)
+        Using EgaHeadFile As New IO.FileStream(EgaHead, IO.FileMode.Open, IO.FileAccess.Read), EgaDictFile As New IO.FileStream(EgaDict, IO.FileMode.Open, IO.FileAccess.Read), EgaGraphFile As New IO.FileStream(EgaGraph, IO.FileMode.Open, IO.FileAccess.Read)
+            Return FromFiles(EgaHeadFile, EgaDictFile, EgaGraphFile, Settings)
+        End Using
     End Function
 
     ''' <summary>

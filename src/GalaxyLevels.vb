@@ -16,7 +16,9 @@ Public Class GalaxyLevels
 
 #Region "Levels"
     Public Shared Function FromFiles(ByVal GameMaps As String, ByVal MapHead As String, Optional ByVal TileInfoSettings As GalaxyGraphicsChunkSettings = Nothing, Optional ByVal DoCarmack As Boolean = True) As GalaxyLevels
-        Return FromFiles(New FileStream(GameMaps, FileMode.Open), New FileStream(MapHead, FileMode.Open), TileInfoSettings, DoCarmack)
+        Using GameMapsFile As New FileStream(GameMaps, FileMode.Open, FileAccess.Read), MapHeadFile As New FileStream(MapHead, FileMode.Open, FileAccess.Read)
+            Return FromFiles(GameMapsFile, MapHeadFile, TileInfoSettings, DoCarmack)
+        End Using
     End Function
 
 

@@ -31,9 +31,9 @@ Public Class GalaxyTiles
     End Function
     Public Shared Function FromFile(ByVal TileInfo As String, ByVal BackTileCount As UShort, ByVal ForeTileCount As UShort) As GalaxyTiles
         Dim GT As New GalaxyTiles
-        Dim FSR As New FileStream(TileInfo, FileMode.Open)
-        GT = FromFile(FSR, BackTileCount, ForeTileCount)
-        FSR.Close()
+        Using FSR As New FileStream(TileInfo, FileMode.Open, FileAccess.Read)
+            GT = FromFile(FSR, BackTileCount, ForeTileCount)
+        End Using
         Return GT
     End Function
     Public Shared Function FromFile(ByVal TileInfo As Stream, ByVal Settings As GalaxyGraphicsChunkSettings) As GalaxyTiles
@@ -95,9 +95,9 @@ Public Class GalaxyTiles
     End Function
 
     Public Sub ToFile(ByVal TileInfo As String)
-        Dim FSW As New FileStream(TileInfo, FileMode.Create)
-        ToFile(FSW)
-        FSW.Close()
+        Using FSW As New FileStream(TileInfo, FileMode.Create)
+            ToFile(FSW)
+        End Using
     End Sub
     Public Sub ToFile(ByVal TileInfo As Stream)
         Dim BackValues(BackTiles.Count - 1, 1) As UInt16

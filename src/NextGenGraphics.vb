@@ -35,7 +35,7 @@ Public Class NextGenGraphics
     Private ReadOnly MiscData As New Dictionary(Of Integer, Byte())
 
     Public Shared Function FromFiles(Graph As String, Head As String, Dict As String, Settings As NextGenGraphicsChunkSettings) As NextGenGraphics
-        Using Gf As New FileStream(Graph, FileMode.Open), Hf As New FileStream(Head, FileMode.Open), Df As New FileStream(Dict, FileMode.Open)
+        Using Gf As New FileStream(Graph, FileMode.Open, FileAccess.Read), Hf As New FileStream(Head, FileMode.Open, FileAccess.Read), Df As New FileStream(Dict, FileMode.Open, FileAccess.Read)
             Return FromFiles(Gf, Hf, Df, Settings)
         End Using
     End Function

@@ -22,15 +22,9 @@ Public Class TedLevels
     End Sub
 
     Public Shared Function FromFiles(Maptemp As String, Mapthead As String, Optional TileinfoLookup As MapTHeadTileinfoTranslator = Nothing)
-        Dim Maptempstrm As New FileStream(Maptemp, FileMode.Open)
-        Dim Mapheadstrm As New FileStream(Mapthead, FileMode.Open)
-
-        Dim Level As Object = FromFiles(Maptempstrm, Mapheadstrm, TileinfoLookup)
-
-        Maptempstrm.Close()
-        Mapheadstrm.Close()
-
-        Return Level
+        Using Maptempstrm As New FileStream(Maptemp, FileMode.Open, FileAccess.Read), Mapheadstrm As New FileStream(Mapthead, FileMode.Open, FileAccess.Read)
+            Return FromFiles(Maptempstrm, Mapheadstrm, TileinfoLookup)
+        End Using
     End Function
 
     Public Shared Function FromFiles(Maptemp As Stream, Mapthead As Stream, Optional TileinfoLookup As MapTHeadTileinfoTranslator = Nothing)
@@ -248,13 +242,9 @@ Public Class TedLevels
     End Function
 
     Public Sub ToFiles(Maptemp As String, Mapthead As String, Optional SaveTileinfo As Boolean = True)
-        Dim Maptempstrm As New FileStream(Maptemp, FileMode.Create)
-        Dim Mapheadstrm As New FileStream(Mapthead, FileMode.Create)
-
-        ToFiles(Maptempstrm, Mapheadstrm, SaveTileinfo)
-
-        Maptempstrm.Close()
-        Mapheadstrm.Close()
+        Using Maptempstrm As New FileStream(Maptemp, FileMode.Create), Mapheadstrm As New FileStream(Mapthead, FileMode.Create)
+            ToFiles(Maptempstrm, Mapheadstrm, SaveTileinfo)
+        End Using
     End Sub
 
     Public Sub ToFiles(Maptemp As Stream, Mapthead As Stream, Optional SaveTileinfo As Boolean = True)

@@ -29,7 +29,7 @@ Public Class VortGraphics
     ''' </summary>
     Public Shared Function FromFiles(ByVal EgaHead As String, ByVal EgaLatch As String, ByVal EgaSprit As String) As VortGraphics
         Dim Result As New VortGraphics
-        Dim EgahFile As New FileStream(EgaHead, FileMode.Open)
+        Dim EgahFile As New FileStream(EgaHead, FileMode.Open, FileAccess.Read)
         Dim LatchPlaneSize As UInteger = ReadUInteger(EgahFile)
         Dim SpritePlaneSize As UInteger = ReadUInteger(EgahFile)
         Dim UnmaskedTable As UInteger = ReadUInteger(EgahFile)
@@ -60,7 +60,7 @@ Public Class VortGraphics
         ' A compressed file starts with its decompressed length and the LZW code bits.
         Dim ReadData = Function(Path As String, Compressed As Boolean) As MemoryStream
                            Dim Output As New MemoryStream
-                           Using Input As New FileStream(Path, FileMode.Open)
+                           Using Input As New FileStream(Path, FileMode.Open, FileAccess.Read)
                                If Compressed Then
                                    ReadUInteger(Input)
                                    Compression.DecompressLZW(Input, CByte(ReadUShort(Input)), Output)

@@ -18,7 +18,7 @@ Public Class VortLevel
         Data = Da
     End Sub
     Public Shared Function FromFile(ByVal FullPath As String) As VortLevel
-        Dim Fs As New FileStream(FullPath, FileMode.Open)
+        Dim Fs As New FileStream(FullPath, FileMode.Open, FileAccess.Read)
         ' Skips the 4-byte uncompressed-size prefix, which lies outside the RLEW data.
         Fs.Seek(4, SeekOrigin.Begin)
         Dim M1 As New MemoryStream

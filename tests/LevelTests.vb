@@ -14,7 +14,11 @@ Public Class LevelTests
         Dim Saved As New GalaxyLevels With {.Levels = Samples.Levels(), .Tileinfo = New GalaxyTiles(Episode4)}
         Saved.Tileinfo.ForeTiles(5).Top = GalaxyTileTop.Kill
         Saved.ToFiles(PathOf("GAMEMAPS"), PathOf("MAPHEAD"), True, DoCarmack)
-        Dim Loaded = GalaxyLevels.FromFiles(PathOf("GAMEMAPS"), PathOf("MAPHEAD"), Episode4, DoCarmack)
+        Dim Loaded As GalaxyLevels
+        ' Another program that holds the file open for reading only does not stop loading.
+        Using Reader As New IO.FileStream(PathOf("GAMEMAPS"), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            Loaded = GalaxyLevels.FromFiles(PathOf("GAMEMAPS"), PathOf("MAPHEAD"), Episode4, DoCarmack)
+        End Using
         AssertSameLevels(Saved.Levels, Loaded.Levels)
         Assert.Equal("SIG7", Loaded.Levels(7).Sig)
         AssertSameTiles(Saved.Tileinfo, Loaded.Tileinfo)
