@@ -24,10 +24,10 @@ Public Class PcSpeakerSound
     ''' </summary>
     Public Sub Play()
         'Play sound
-        For Each NOM In InvFreqData
+        For Each InvFreq In InvFreqData
 
-            If NOM > 0 Then
-                Console.Beep(1193181 / (NOM * &H3C), 7) 'Yes, that &H3C is 60, one minute.
+            If InvFreq > 0 Then
+                Console.Beep(1193181 / (InvFreq * &H3C), 7) 'Yes, that &H3C is 60, one minute.
             Else
                 'Wait for a tick
                 Thread.Sleep(7)
@@ -62,7 +62,7 @@ Public Class PcSpeakerSound
         End If
 
         'Read data
-        For ImfID As UInteger = 1 To Length
+        For NoteID As UInteger = 1 To Length
             Result.InvFreqData.Add(Stream.ReadByte)
         Next
 
@@ -83,8 +83,8 @@ Public Class PcSpeakerSound
         End If
 
         'Write data
-        For Each ImfSequence In InvFreqData
-            Stream.WriteByte(ImfSequence)
+        For Each InvFreq In InvFreqData
+            Stream.WriteByte(InvFreq)
         Next
 
         'Write tail byte
