@@ -25,7 +25,7 @@ Public Class GalaxyLevels
     Public Shared Function FromFiles(ByVal GameMaps As Stream, ByVal MapHead As Stream, Optional ByVal TileInfoSettings As GalaxyGraphicsChunkSettings = Nothing, Optional ByVal DoCarmack As Boolean = True) As GalaxyLevels
         'Open file
         Dim Result As New GalaxyLevels
-        Dim Magic As UShort = BaseOps.ReadUShort(MapHead)
+        Dim RlewTag As UShort = BaseOps.ReadUShort(MapHead)
         Dim LevelOffsets(99) As UInteger
         Dim LevelHeaders As New Dictionary(Of Byte, LevelEntry)
 
@@ -148,9 +148,9 @@ Public Class GalaxyLevels
                             Decompressed.Position = 0
                             BaseOps.ReadUShort(Decompressed)
 
-                            Compression.DecompressRLEW(Decompressed, Magic, LevelData)
+                            Compression.DecompressRLEW(Decompressed, RlewTag, LevelData)
                         Else
-                            Compression.DecompressRLEW(Compressed, Magic, LevelData)
+                            Compression.DecompressRLEW(Compressed, RlewTag, LevelData)
                         End If
 
                         'Populate
@@ -182,18 +182,18 @@ Public Class GalaxyLevels
         'Open file
         Dim MapsHead As New FileStream(MapHead, FileMode.Create)
         Dim MapsData As New FileStream(GameMaps, FileMode.Create)
-        Dim RSA As Boolean = (Me.SigningCert IsNot Nothing)
+        Dim SignIt As Boolean = (Me.SigningCert IsNot Nothing)
         Dim SigLocation As Integer
-        Dim EndOfHeaderLocatioN As Integer
+        Dim EndOfHeaderLocation As Integer
 
         'Write fleexy header
-        If RSA Then
+        If SignIt Then
             BaseOps.WriteString(MapsData, "BriberiaRSA", 8)
             BaseOps.WriteVarlenString(MapsData, Me.SigningCert.Name)
             SigLocation = MapsData.Position
             Dim EmptySig(127) As Byte
             MapsData.Write(EmptySig, 0, 128)
-            EndOfHeaderLocatioN = MapsData.Position
+            EndOfHeaderLocation = MapsData.Position
 
         Else
             BaseOps.WriteString(MapsData, " FLEEXY ", 9)
@@ -204,7 +204,7 @@ Public Class GalaxyLevels
         For LevelID As Integer = 0 To 99
             If Me.Levels.ContainsKey(LevelID) Then
 
-                'Read level heade
+                'Read level header
                 Dim Hed As New LevelEntry
                 Dim ThisLevel As GalaxyLevel = Me.Levels(LevelID)
                 Hed.Width = ThisLevel.Width
@@ -246,7 +246,7 @@ Public Class GalaxyLevels
                         Compression.CompressRLEW(PlaneDat, &HABCDUS, MapsData)
                     End If
 
-                    'Write to heade
+                    'Write to header
                     Hed.Location(LayerID) = PlaneLocation
                     Hed.Length(LayerID) = MapsData.Position - PlaneLocation 'We can be reasonably sure this is right because of how we're making this in the first place
 
@@ -254,7 +254,7 @@ Public Class GalaxyLevels
 
                 Next
 
-                'Write heade
+                'Write header
                 BaseOps.WriteUInteger(MapsHead, MapsData.Position)
                 For LayerChunkID As Integer = 0 To 2
                     BaseOps.WriteUInteger(MapsData, Hed.Location(LayerChunkID))
@@ -271,15 +271,15 @@ Public Class GalaxyLevels
             End If
         Next
 
-        'Sign, if we're RSA
-        If RSA Then
-            Dim HashArr(MapsData.Length - EndOfHeaderLocatioN - 1) As Byte
-            MapsData.Position = EndOfHeaderLocatioN
+        'Sign, if a certificate is set
+        If SignIt Then
+            Dim HashArr(MapsData.Length - EndOfHeaderLocation - 1) As Byte
+            MapsData.Position = EndOfHeaderLocation
             MapsData.Read(HashArr, 0, HashArr.Length)
 
-            Dim DahSig As Byte() = VeriMaps.SignHash(VeriMaps.Sha512(HashArr), Me.SigningCert.RSA)
+            Dim Signature As Byte() = VeriMaps.SignHash(VeriMaps.Sha512(HashArr), Me.SigningCert.RSA)
             MapsData.Position = SigLocation
-            MapsData.Write(DahSig, 0, 128)
+            MapsData.Write(Signature, 0, 128)
         End If
 
         MapsData.Close()
