@@ -96,10 +96,10 @@ Public Class TedLevels
         Dim RLEBKey As Byte = RLEWKey Mod &H100
 
         'Level/Level addresses
-        Dim LevelData(99) As UInteger
+        Dim LevelOffsets(99) As UInteger
 
         For i = 0 To 99
-            LevelData(i) = ReadUInteger(Mapthead)
+            LevelOffsets(i) = ReadUInteger(Mapthead)
         Next
 
         'Read into one tileinfo stream
@@ -173,8 +173,8 @@ Public Class TedLevels
         Dim Levels As New Dictionary(Of Integer, GalaxyLevels.LevelEntry)
 
         For i = 0 To 99
-            If LevelData(i) < UInteger.MaxValue Then
-                Maptemp.Position = LevelData(i)
+            If LevelOffsets(i) < UInteger.MaxValue Then
+                Maptemp.Position = LevelOffsets(i)
 
                 Dim Level As New GalaxyLevels.LevelEntry
 
@@ -250,8 +250,8 @@ Public Class TedLevels
     Public Sub ToFiles(Maptemp As Stream, Mapthead As Stream, Optional SaveTileinfo As Boolean = True)
         Dim MapTempBuffer As New MemoryStream
 
-        Dim Ti(9) As UInteger
-        Dim Tiex(9) As UShort
+        Dim TileinfoOffsets(9) As UInteger
+        Dim TileinfoLengths(9) As UShort
 
         'Do tileinfo first
         If HasTileinfo And SaveTileinfo Then
@@ -277,8 +277,8 @@ Public Class TedLevels
 
                 newstrm.Close()
 
-                Ti(i) = Pos
-                Tiex(i) = MapTempBuffer.Position - Pos
+                TileinfoOffsets(i) = Pos
+                TileinfoLengths(i) = MapTempBuffer.Position - Pos
             Next
 
             For i = 0 To 6
@@ -297,8 +297,8 @@ Public Class TedLevels
 
                 newstrm.Close()
 
-                Ti(i + 2) = Pos
-                Tiex(i + 2) = MapTempBuffer.Position - Pos
+                TileinfoOffsets(i + 2) = Pos
+                TileinfoLengths(i + 2) = MapTempBuffer.Position - Pos
             Next
 
             tempstream.Close()
@@ -335,12 +335,12 @@ Public Class TedLevels
             WriteUShort(Mapthead, CUShort(Tileinfo.BackTiles.Count))
 
             For i = 0 To 1
-                WriteUInteger(Mapthead, Ti(i) + &H448)
+                WriteUInteger(Mapthead, TileinfoOffsets(i) + &H448)
             Next
 
             Mapthead.Position = &H30
             For i = 0 To 1
-                WriteUShort(Mapthead, Tiex(i))
+                WriteUShort(Mapthead, TileinfoLengths(i))
             Next
 
             Mapthead.Position = &H44
@@ -353,12 +353,12 @@ Public Class TedLevels
             WriteUShort(Mapthead, CUShort(Tileinfo.ForeTiles.Count))
 
             For i = 0 To 6
-                WriteUInteger(Mapthead, Ti(i + 2) + &H448)
+                WriteUInteger(Mapthead, TileinfoOffsets(i + 2) + &H448)
             Next
 
             Mapthead.Position = &HC0
             For i = 0 To 6
-                WriteUShort(Mapthead, Tiex(i + 2))
+                WriteUShort(Mapthead, TileinfoLengths(i + 2))
             Next
 
             Mapthead.Position = &HD4
