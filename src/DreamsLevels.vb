@@ -100,7 +100,7 @@ Public Class DreamsLevels
                     Dim DecompFakeRleData As New IO.MemoryStream
                     Compression.DecompressHuffman(CompressedDataStream, HuffTree, DecompLen, DecompFakeRleData, False)
                     DecompFakeRleData.Position = 0
-                    Dim FakeRleTag = ReadUShort(DecompFakeRleData)
+                    ReadUShort(DecompFakeRleData) 'The length of the plane once RLEW-decompressed
                     Dim RawLevelData As New IO.MemoryStream
                     Compression.DecompressRLEW(DecompFakeRleData, RlewTag, RawLevelData)
                     RawLevelData.Position = 0
@@ -201,10 +201,10 @@ Public Class DreamsLevels
             End If
         Next
         If SignIt Then
-            Dim ShareData(CInt(GameMapsStream.Length - SignHashOffsetEnd - 1)) As Byte
+            Dim HashedData(CInt(GameMapsStream.Length - SignHashOffsetEnd - 1)) As Byte
             GameMapsStream.Position = SignHashOffsetEnd
-            GameMapsStream.Read(ShareData, 0, ShareData.Length)
-            Dim HashSig = VeriMaps.SignHash(VeriMaps.Sha512(ShareData), SigningCert.RSA)
+            GameMapsStream.Read(HashedData, 0, HashedData.Length)
+            Dim HashSig = VeriMaps.SignHash(VeriMaps.Sha512(HashedData), SigningCert.RSA)
             GameMapsStream.Position = SignHashOffset
             GameMapsStream.Write(HashSig, 0, 128)
         End If
