@@ -522,7 +522,7 @@ Partial Public Class GalaxyGraphics
                 Dim ColorData(3, BMP.Height * (BMP.Width / 8) - 1) As Byte
                 For Y = 1 To BMP.Height
                     For X = 1 To BMP.Width / 8
-                        Dim DWords(3) As Byte
+                        Dim PlaneBytes(3) As Byte
                         'Eine Reihe (8 Pixel) bearbeiten
                         For Bit = 7 To 0 Step -1
                             'Für vier untereinanderliegende Punkte Nummer aufsummieren
@@ -530,18 +530,18 @@ Partial Public Class GalaxyGraphics
                             For Bit_2 = 3 To 0 Step -1
                                 If Nummer - 2 ^ Bit_2 >= 0 Then
                                     Nummer -= 2 ^ Bit_2
-                                    DWords(Bit_2) += 2 ^ Bit
+                                    PlaneBytes(Bit_2) += 2 ^ Bit
                                 End If
                             Next
                         Next
                         For Bit = 0 To 3
-                            ColorData(Bit, (Y - 1) * (BMP.Width / 8) + X - 1) = DWords(Bit)
+                            ColorData(Bit, (Y - 1) * (BMP.Width / 8) + X - 1) = PlaneBytes(Bit)
                         Next
                     Next
                 Next
                 For Plane = 0 To 3
-                    For DWord = 1 To BMP.Height * (BMP.Width / 8)
-                        Stream.WriteByte(ColorData(Plane, DWord - 1))
+                    For ByteIndex = 1 To BMP.Height * (BMP.Width / 8)
+                        Stream.WriteByte(ColorData(Plane, ByteIndex - 1))
                     Next
                 Next
                 Chunks(ChunkCounter) = Stream
@@ -555,7 +555,7 @@ Partial Public Class GalaxyGraphics
                 Dim ColorData(4, MBMP.Height * (MBMP.Width / 8) - 1) As Byte
                 For Y = 1 To MBMP.Height
                     For X = 1 To MBMP.Width / 8
-                        Dim DWords(4) As Byte
+                        Dim PlaneBytes(4) As Byte
                         'Eine Reihe (8 Pixel) bearbeiten
                         For Bit = 7 To 0 Step -1
                             'Für vier untereinanderliegende Punkte Nummer aufsummieren
@@ -563,18 +563,18 @@ Partial Public Class GalaxyGraphics
                             For Bit_2 = 4 To 0 Step -1
                                 If Nummer - 2 ^ Bit_2 >= 0 Then
                                     Nummer -= 2 ^ Bit_2
-                                    DWords(Bit_2) += 2 ^ Bit
+                                    PlaneBytes(Bit_2) += 2 ^ Bit
                                 End If
                             Next
                         Next
                         For Bit = 0 To 4
-                            ColorData(Bit, (Y - 1) * (MBMP.Width / 8) + X - 1) = DWords(Bit)
+                            ColorData(Bit, (Y - 1) * (MBMP.Width / 8) + X - 1) = PlaneBytes(Bit)
                         Next
                     Next
                 Next
                 For Plane = 0 To 4
-                    For DWord = 1 To MBMP.Height * (MBMP.Width / 8)
-                        Stream.WriteByte(ColorData(Plane, DWord - 1))
+                    For ByteIndex = 1 To MBMP.Height * (MBMP.Width / 8)
+                        Stream.WriteByte(ColorData(Plane, ByteIndex - 1))
                     Next
                 Next
                 Chunks(ChunkCounter) = Stream
@@ -588,7 +588,7 @@ Partial Public Class GalaxyGraphics
                 Dim ColorData(4, Sprite.VSize * Sprite.HChunks - 1) As Byte
                 For Y = 1 To Sprite.VSize
                     For X = 1 To Sprite.HChunks
-                        Dim DWords(4) As Byte
+                        Dim PlaneBytes(4) As Byte
                         'Eine Reihe (8 Pixel) bearbeiten
                         For Bit = 7 To 0 Step -1
                             'Für vier untereinanderliegende Punkte Nummer aufsummieren
@@ -596,18 +596,18 @@ Partial Public Class GalaxyGraphics
                             For Bit_2 = 4 To 0 Step -1
                                 If Nummer - 2 ^ Bit_2 >= 0 Then
                                     Nummer -= 2 ^ Bit_2
-                                    DWords(Bit_2) += 2 ^ Bit
+                                    PlaneBytes(Bit_2) += 2 ^ Bit
                                 End If
                             Next
                         Next
                         For Bit = 0 To 4
-                            ColorData(Bit, (Y - 1) * Sprite.HChunks + X - 1) = DWords(Bit)
+                            ColorData(Bit, (Y - 1) * Sprite.HChunks + X - 1) = PlaneBytes(Bit)
                         Next
                     Next
                 Next
                 For Plane = 0 To 4
-                    For DWord = 1 To Sprite.VSize * Sprite.HChunks 'Dword Enthält hier Byte. Nicht als verwirren lassen
-                        Stream.WriteByte(ColorData(Plane, DWord - 1))
+                    For ByteIndex = 1 To Sprite.VSize * Sprite.HChunks
+                        Stream.WriteByte(ColorData(Plane, ByteIndex - 1))
                     Next
                 Next
                 Chunks(ChunkCounter) = Stream
@@ -623,7 +623,7 @@ Partial Public Class GalaxyGraphics
 
             For SmallTile = 1 To SmallTiles.Count
                 For Line = 1 To 8
-                    Dim DWords(3) As Byte
+                    Dim PlaneBytes(3) As Byte
                     'Eine Reihe (8 Pixel) bearbeiten
                     For Pix = 7 To 0 Step -1
                         'Für vier untereinanderliegende Punkte Nummer aufsummieren
@@ -631,12 +631,12 @@ Partial Public Class GalaxyGraphics
                         For Bit_2 = 3 To 0 Step -1
                             If Nummer - 2 ^ Bit_2 >= 0 Then
                                 Nummer -= 2 ^ Bit_2
-                                DWords(Bit_2) += 2 ^ Pix
+                                PlaneBytes(Bit_2) += 2 ^ Pix
                             End If
                         Next
                     Next
                     For Bit = 0 To 3
-                        ColorDataSmall(Bit, ((SmallTile - 1) * 8) + Line - 1) = DWords(Bit)
+                        ColorDataSmall(Bit, ((SmallTile - 1) * 8) + Line - 1) = PlaneBytes(Bit)
                     Next
                 Next
             Next
@@ -655,7 +655,7 @@ Partial Public Class GalaxyGraphics
 
             For SmallTile = 1 To MaskSmallTiles.Count
                 For Line = 1 To 8
-                    Dim DWords(4) As Byte
+                    Dim PlaneBytes(4) As Byte
                     'Eine Reihe (8 Pixel) bearbeiten
                     For Pix = 7 To 0 Step -1
                         'Für vier untereinanderliegende Punkte Nummer aufsummieren
@@ -663,12 +663,12 @@ Partial Public Class GalaxyGraphics
                         For Bit_2 = 4 To 0 Step -1
                             If Nummer - 2 ^ Bit_2 >= 0 Then
                                 Nummer -= 2 ^ Bit_2
-                                DWords(Bit_2) += 2 ^ Pix
+                                PlaneBytes(Bit_2) += 2 ^ Pix
                             End If
                         Next
                     Next
                     For Bit = 0 To 4
-                        MaskColorDataSmall(Bit, ((SmallTile - 1) * 8) + Line - 1) = DWords(Bit)
+                        MaskColorDataSmall(Bit, ((SmallTile - 1) * 8) + Line - 1) = PlaneBytes(Bit)
                     Next
                 Next
             Next
@@ -691,7 +691,7 @@ Partial Public Class GalaxyGraphics
                 Dim ColorData(3, 32 - 1) As Byte
                 For Column = 1 To 16
                     For Chunk = 1 To 2
-                        Dim DWords(3) As Byte
+                        Dim PlaneBytes(3) As Byte
                         'Eine Reihe (8 Pixel) bearbeiten
                         For Bit = 7 To 0 Step -1
                             'Für vier untereinanderliegende Punkte Nummer aufsummieren
@@ -699,12 +699,12 @@ Partial Public Class GalaxyGraphics
                             For Bit_2 = 3 To 0 Step -1
                                 If Nummer - 2 ^ Bit_2 >= 0 Then
                                     Nummer -= 2 ^ Bit_2
-                                    DWords(Bit_2) += 2 ^ Bit
+                                    PlaneBytes(Bit_2) += 2 ^ Bit
                                 End If
                             Next
                         Next
                         For Bit = 0 To 3
-                            ColorData(Bit, (Column - 1) * (Tile.Width / 8) + Chunk - 1) = DWords(Bit)
+                            ColorData(Bit, (Column - 1) * (Tile.Width / 8) + Chunk - 1) = PlaneBytes(Bit)
                         Next
                     Next
                 Next
@@ -726,7 +726,7 @@ Partial Public Class GalaxyGraphics
                 Dim ColorData(4, 32 - 1) As Byte
                 For Column = 1 To 16
                     For Chunk = 1 To 2
-                        Dim DWords(4) As Byte
+                        Dim PlaneBytes(4) As Byte
                         'Eine Reihe (8 Pixel) bearbeiten
                         For Bit = 7 To 0 Step -1
                             'Für vier untereinanderliegende Punkte Nummer aufsummieren
@@ -734,12 +734,12 @@ Partial Public Class GalaxyGraphics
                             For Bit_2 = 4 To 0 Step -1
                                 If Nummer - 2 ^ Bit_2 >= 0 Then
                                     Nummer -= 2 ^ Bit_2
-                                    DWords(Bit_2) += 2 ^ Bit
+                                    PlaneBytes(Bit_2) += 2 ^ Bit
                                 End If
                             Next
                         Next
                         For Bit = 0 To 4
-                            ColorData(Bit, (Column - 1) * (Tile.Width / 8) + Chunk - 1) = DWords(Bit)
+                            ColorData(Bit, (Column - 1) * (Tile.Width / 8) + Chunk - 1) = PlaneBytes(Bit)
                         Next
                     Next
                 Next
@@ -845,10 +845,10 @@ Partial Public Class GalaxyGraphics
                 ChunkCounter += 1
             Next
             ChunkCounter = .UnknownStart
-            For Each CHUNK As IO.MemoryStream In Unknown
+            For Each UnknownChunk As IO.MemoryStream In Unknown
                 If ChunkCounter = 0 Then Exit For
                 If ChunkCounter > .UnknownEnd Then Exit For
-                Chunks(ChunkCounter) = CHUNK
+                Chunks(ChunkCounter) = UnknownChunk
                 ChunkCounter += 1
             Next
 
@@ -867,26 +867,26 @@ Partial Public Class GalaxyGraphics
                                      End Sub
 
             For ChunkCounter = 1 To Chunks.Count
-                Dim Kachel As IO.MemoryStream = Chunks(ChunkCounter - 1)
+                Dim ChunkData As IO.MemoryStream = Chunks(ChunkCounter - 1)
                 ' A chunk that was never filled gets an all-ones entry. With 4-byte entries that
                 ' is 256^4 - 1 = 4294967295. Every range whose list was shorter than the range
                 ' ends up here, and so does any range this episode does not define.
-                If Kachel Is Nothing Then
+                If ChunkData Is Nothing Then
                     WriteHeaderAddress(256 ^ Me.ChunkSettings._HeaderEntryLength - 1)
                 Else
                     WriteHeaderAddress(EgaGraphStream.Position)
                     ' A length prefix is written only for chunks whose DecompSize is 0. Chunks
                     ' with a non-zero DecompSize go into the graph file with no prefix.
-                    If Me.ChunkSettings.DecompSize(ChunkCounter - 1) = 0 Then WriteUInteger(EgaGraphStream, Kachel.Length)
-                    Kachel.Position = 0
+                    If Me.ChunkSettings.DecompSize(ChunkCounter - 1) = 0 Then WriteUInteger(EgaGraphStream, ChunkData.Length)
+                    ChunkData.Position = 0
                     ' The comparison is by reference. The RecompressDict field starts as the
                     ' cached RecommendedRecompressDict instance, so by default the chunks are
                     ' copied unpacked. Huffman packing only happens when another tree is assigned
                     ' or ExplicitCompress is set. The dictionary file is written in both cases.
                     If ((RecompressDict Is RecommendedRecompressDict) = False) Or ExplicitCompress Then
-                        Compression.CompressHuffman(Kachel, Compression.HuffmanLinearDictionary(Me.RecompressDict), EgaGraphStream)
+                        Compression.CompressHuffman(ChunkData, Compression.HuffmanLinearDictionary(Me.RecompressDict), EgaGraphStream)
                     Else
-                        Compression.CopyStream(Kachel, EgaGraphStream)
+                        Compression.CopyStream(ChunkData, EgaGraphStream)
                     End If
                 End If
             Next
