@@ -233,7 +233,7 @@ Public Class NextGenGraphics
 
         Dim WriteBitmapStream =
         Sub(Chunk As MemoryStream, ID As Integer, Mask As Boolean)
-            Dim Table = CType(If(Mask, MaskPictureTable, PictureTable), Dictionary(Of Integer, Tuple(Of UShort, UShort)))
+            Dim Table = If(Mask, MaskPictureTable, PictureTable)
             If Table.ContainsKey(ID) Then
                 Dim Descriptor = Table(ID)
                 WriteUShort(Chunk, Descriptor.Item1)
@@ -367,9 +367,9 @@ Public Class NextGenGraphics
                 If SpriteTable.ContainsKey(Chunk) Then
                     Dim CurrentDescriptor = SpriteTable(Chunk)
                     Dim RequirePlaneShuffle = Settings.GetRequiresPlaneShuffle
-                    Dim BitsOffset = Settings.GetBitsPerPixel * 2
+                    Dim PixelsPerUnit = Settings.GetBitsPerPixel * 2
                     ' The pixel width is HChunks * bpp * 2. At 4 bpp, HChunks 3 gives 24 pixels.
-                    CurrentDescriptor.Image = GetLowColorBitmap(GetPixelData(DecompressChunk(Chunk), Settings.GetBitsPerPixel, True, CurrentDescriptor.HChunks * BitsOffset, CurrentDescriptor.VSize, RequirePlaneShuffle), Settings.Adapter, RequirePlaneShuffle, True)
+                    CurrentDescriptor.Image = GetLowColorBitmap(GetPixelData(DecompressChunk(Chunk), Settings.GetBitsPerPixel, True, CurrentDescriptor.HChunks * PixelsPerUnit, CurrentDescriptor.VSize, RequirePlaneShuffle), Settings.Adapter, RequirePlaneShuffle, True)
                     Sprites.Add(Chunk, CurrentDescriptor)
                 Else
                     Sprites.Add(Chunk, Nothing)
@@ -434,9 +434,9 @@ Public Class NextGenGraphics
                 PictSize = MaskPictureTable(Chunk)
             End If
 
-            Dim BitsOffset = Settings.GetBitsPerPixel * 2
+            Dim PixelsPerUnit = Settings.GetBitsPerPixel * 2
 
-            Dim FinalBmp = GetLowColorBitmap(GetPixelData(PictData, Settings.GetBitsPerPixel, MaskPict, PictSize.Item1 * BitsOffset, PictSize.Item2, Settings.GetRequiresPlaneShuffle), Settings.Adapter, Settings.GetRequiresPlaneShuffle, MaskPict)
+            Dim FinalBmp = GetLowColorBitmap(GetPixelData(PictData, Settings.GetBitsPerPixel, MaskPict, PictSize.Item1 * PixelsPerUnit, PictSize.Item2, Settings.GetRequiresPlaneShuffle), Settings.Adapter, Settings.GetRequiresPlaneShuffle, MaskPict)
 
             Pictures.Add(Chunk, FinalBmp)
 
@@ -559,10 +559,10 @@ Public Class NextGenGraphics
 
                 Dim RawFData As New MemoryStream
                 DecompressedFntData.Position = CharPointers(I)
-                Dim SiByteLength As Double = CharWidth / 8 * FHeight
-                If CGA Then SiByteLength *= 2
+                Dim GlyphByteLength As Double = CharWidth / 8 * FHeight
+                If CGA Then GlyphByteLength *= 2
 
-                Dim RawData(SiByteLength - 1) As Byte
+                Dim RawData(GlyphByteLength - 1) As Byte
                 DecompressedFntData.Read(RawData, 0, RawData.Length)
                 RawFData.Write(RawData, 0, RawData.Length)
                 RawFData.Position = 0
@@ -670,17 +670,17 @@ Public Class NextGenGraphics
             ' values land bpp bits higher.
             For CP = 0 To If(Masked, 1, 0)
                 For Y = 0 To Height - 1
-                    Dim Available As Integer = 0, LimitIneff As Integer = 0
+                    Dim Available As Integer = 0, BitBuffer As Integer = 0
                     For X = 0 To Width - 1
                         While Available < DuplicatedPlanes
-                            LimitIneff <<= 8
-                            LimitIneff += Data.ReadByte
+                            BitBuffer <<= 8
+                            BitBuffer += Data.ReadByte
                             Available += 8
                         End While
-                        RawColors(X, Y) += (LimitIneff >> (Available - DuplicatedPlanes)) << (DuplicatedPlanes * CP)
+                        RawColors(X, Y) += (BitBuffer >> (Available - DuplicatedPlanes)) << (DuplicatedPlanes * CP)
                         Available -= DuplicatedPlanes
                         ' Keeps only the bits not yet consumed.
-                        LimitIneff = LimitIneff Mod (2 ^ Available)
+                        BitBuffer = BitBuffer Mod (2 ^ Available)
                     Next
                 Next
             Next
