@@ -104,7 +104,7 @@ Public Class VortGraphics
     ''' </summary>
     Public Sub ToFiles(ByVal EgaHead As String, ByVal EgaLatch As String, ByVal EgaSprit As String, Optional ByVal CompressionLevel As Byte = 3)
         Dim EgahFile As New FileStream(EgaHead, FileMode.Create)
-        Dim EGAMaps As New MemoryStream
+        Dim EGALatchData As New MemoryStream
         Dim EGASpr As New MemoryStream
         Dim UnmaskedPlanes() As List(Of Byte) = {New List(Of Byte), New List(Of Byte), New List(Of Byte), New List(Of Byte)}
         Dim MaskedPlanes() As List(Of Byte) = {New List(Of Byte), New List(Of Byte), New List(Of Byte), New List(Of Byte), New List(Of Byte)}
@@ -220,8 +220,8 @@ Public Class VortGraphics
             ' sprite fills 30 bytes per plane and is padded to 32, so the next sprite starts at
             ' block 2.
             Do Until PlaneByteCount(True) Mod 16 = 0
-                For Each I As List(Of Byte) In MaskedPlanes
-                    I.Add(0)
+                For Each Plane As List(Of Byte) In MaskedPlanes
+                    Plane.Add(0)
                 Next
             Loop
             Maskeds.Add(VE)
@@ -277,7 +277,7 @@ Public Class VortGraphics
         ' size in the header.
         For I As Integer = 0 To 3
             For Each By As Byte In UnmaskedPlanes(I)
-                EGAMaps.WriteByte(By)
+                EGALatchData.WriteByte(By)
             Next
         Next
         For I As Integer = 0 To 4
@@ -286,20 +286,20 @@ Public Class VortGraphics
             Next
         Next
         ' Rewinds so that the copy or the compression reads from the start.
-        EGAMaps.Position = 0
+        EGALatchData.Position = 0
         EGASpr.Position = 0
 
-        Dim EGAMapsFile As New FileStream(EgaLatch, FileMode.Create)
+        Dim EGALatchFile As New FileStream(EgaLatch, FileMode.Create)
 
         If CompressionLevel = 2 Or CompressionLevel = 3 Then
             ' Compressed output begins with the uncompressed length and the same 12 that is passed
             ' to CompressLZW.
-            WriteUInteger(EGAMapsFile, CUInt(EGAMaps.Length))
-            WriteUShort(EGAMapsFile, 12)
-            Compression.CompressLZW(EGAMaps, 12, EGAMapsFile)
+            WriteUInteger(EGALatchFile, CUInt(EGALatchData.Length))
+            WriteUShort(EGALatchFile, 12)
+            Compression.CompressLZW(EGALatchData, 12, EGALatchFile)
         Else
-            Do Until EGAMaps.Position = EGAMaps.Length
-                EGAMapsFile.WriteByte(CByte(EGAMaps.ReadByte))
+            Do Until EGALatchData.Position = EGALatchData.Length
+                EGALatchFile.WriteByte(CByte(EGALatchData.ReadByte))
             Loop
         End If
 
@@ -315,10 +315,10 @@ Public Class VortGraphics
             Loop
         End If
 
-        EGAMaps.Close()
+        EGALatchData.Close()
         EGASpr.Close()
         EgahFile.Close()
-        EGAMapsFile.Close()
+        EGALatchFile.Close()
         EGASprFile.Close()
     End Sub
 End Class
