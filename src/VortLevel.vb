@@ -14,8 +14,7 @@ Public Class VortLevel
     Const RLEWFlag As UShort = 65278
     Public Sub New(ByVal Width As UShort, ByVal Height As UShort)
         W = Width : H = Height
-        Dim Da(Width - 1, Height - 1, 1) As UShort
-        Data = Da
+        ReDim Data(Width - 1, Height - 1, 1)
     End Sub
     Public Shared Function FromFile(ByVal FullPath As String) As VortLevel
         Dim Fs As New FileStream(FullPath, FileMode.Open, FileAccess.Read)
@@ -24,7 +23,7 @@ Public Class VortLevel
         Dim M1 As New MemoryStream
         Compression.DecompressRLEW(Fs, RLEWFlag, M1)
         M1.Position = 0
-        Dim T, W, H As UShort
+        Dim W, H As UShort
 
         W = ReadUShort(M1)
         H = ReadUShort(M1)
@@ -39,8 +38,7 @@ Public Class VortLevel
             M1.Position = CLng(32 + (Plane * PSize))
             For y As Integer = 1 To H
                 For x As Integer = 1 To W
-                    T = ReadUShort(M1)
-                    VL.Data(x - 1, y - 1, Plane) = T
+                    VL.Data(x - 1, y - 1, Plane) = ReadUShort(M1)
                 Next
             Next
         Next
@@ -52,7 +50,6 @@ Public Class VortLevel
         Dim F As New FileStream(FullPath, FileMode.Create)
         Dim PSize As UShort = CUShort(MultipleRoundUp(2 * Me.W * Me.H, 16))
         Dim M As New MemoryStream
-        M.Position = 0
         Dim FSize As Integer = 32 + (2 * PSize)
         ' Pre-sizing leaves the header gaps and the padding after each plane as zeros.
         M.SetLength(FSize + 4)
@@ -60,7 +57,7 @@ Public Class VortLevel
         M.Position = 4
         WriteUShort(M, Me.W)
         WriteUShort(M, Me.H)
-        WriteUShort(M, CUShort(2)) 'Number of planes.
+        WriteUShort(M, 2) 'Number of planes.
         M.Position = 18
         WriteUShort(M, PSize)
         For Plane As UShort = 0 To 1
