@@ -30,11 +30,9 @@ Public Class GalaxyTiles
         Return FromFile(TileInfo, BackTiles, ForeTiles)
     End Function
     Public Shared Function FromFile(ByVal TileInfo As String, ByVal BackTileCount As UShort, ByVal ForeTileCount As UShort) As GalaxyTiles
-        Dim GT As New GalaxyTiles
         Using FSR As New FileStream(TileInfo, FileMode.Open, FileAccess.Read)
-            GT = FromFile(FSR, BackTileCount, ForeTileCount)
+            Return FromFile(FSR, BackTileCount, ForeTileCount)
         End Using
-        Return GT
     End Function
     Public Shared Function FromFile(ByVal TileInfo As Stream, ByVal Settings As GalaxyGraphicsChunkSettings) As GalaxyTiles
         Dim BackTiles As UShort = CUShort(CUShort(Settings.TileEnd - Settings.TileStart) + 1)
@@ -45,11 +43,11 @@ Public Class GalaxyTiles
         ' Tile data sits at the end of the stream: 2 bytes per back tile plus 7 per fore tile. For
         ' example, 10 back and 5 fore tiles need 20 + 35 = 55 bytes. Any longer stream is read
         ' from its last 55 bytes.
-        Dim BackBytes As UInteger = CUInt(BackTileCount * 2 + ForeTileCount * 7)
-        If BackBytes < TileInfo.Length Then
-            TileInfo.Position = TileInfo.Length - BackBytes
+        Dim TileinfoBytes As UInteger = CUInt(BackTileCount * 2 + ForeTileCount * 7)
+        If TileinfoBytes < TileInfo.Length Then
+            TileInfo.Position = TileInfo.Length - TileinfoBytes
         End If
-        Dim GG As New GalaxyTiles
+        Dim Result As New GalaxyTiles
 
         ' The data is stored in planes: first every back tile's AnimTime, then every AnimOffset,
         ' so the outer loop runs over fields.
@@ -65,7 +63,7 @@ Public Class GalaxyTiles
             Dim GBG As New GalaxyBackTile
             GBG.AnimTime = BackValues(i - 1, 0)
             GBG.AnimOffset = BaseOps.ByteToSByte(BackValues(i - 1, 1))
-            GG.BackTiles.Add(GBG)
+            Result.BackTiles.Add(GBG)
         Next
         ' There are seven fore planes, in this order: top, right, bottom, left, anim offset,
         ' special/foreground flag, anim time.
@@ -89,9 +87,9 @@ Public Class GalaxyTiles
             GFG.Special = CType(CByte(ForeValues(i - 1, 5) Mod 128), GalaxyTileProps)
             GFG.IsForeground = ForeValues(i - 1, 5) > 127
             GFG.AnimOffset = BaseOps.ByteToSByte(ForeValues(i - 1, 4))
-            GG.ForeTiles.Add(GFG)
+            Result.ForeTiles.Add(GFG)
         Next
-        Return GG
+        Return Result
     End Function
 
     Public Sub ToFile(ByVal TileInfo As String)
