@@ -134,7 +134,7 @@ Public Module Compression
                              Next i
                              Throw New NotFiniteNumberException
                          End Function
-        Dim FindInDict2 = Function(Bytes As Byte()) As Boolean
+        Dim IsInDict = Function(Bytes As Byte()) As Boolean
                               For i As Integer = 1 To Dict.Count
                                   If Dict(i - 1).Length = Bytes.Length AndAlso Dict(i - 1).SequenceEqual(Bytes) Then Return True
                               Next i
@@ -144,7 +144,7 @@ Public Module Compression
         Do While Not Data.Position = Data.Length
             Dim CurrByte As Byte = Data.ReadByte
             Dim EntryPlusOne As Byte() = CurrEntry.Concat({CurrByte}).ToArray
-            If FindInDict2.Invoke(EntryPlusOne) Then
+            If IsInDict.Invoke(EntryPlusOne) Then
                 CurrEntry = EntryPlusOne
             Else
                 AddCode.Invoke(FindInDict(CurrEntry))
@@ -202,8 +202,7 @@ Public Module Compression
                                 Return Code
                             End Function
         Dim WriteByteArr = Sub(DecompData As Byte())
-                               Dim DecompDataLen As UInt32 = DecompData.Length
-                               Output.Write(DecompData, 0, DecompDataLen)
+                               Output.Write(DecompData, 0, DecompData.Length)
                            End Sub
         Dim AddToDict = Sub(Entry As Byte())
                             If Dict.Count < (2 ^ MaxBits) Then
@@ -391,9 +390,9 @@ Public Module Compression
         Dim CompSeq As New Queue(Of Byte)
         Do Until Data.Position = Data.Length
             Dim CurrByte As Byte = Data.ReadByte
-            For Each BniArr As BinaryTreeNode(Of Byte).ChildSide In Dictionary(CurrByte)
-                CompSeq.Enqueue(BniArr)
-            Next BniArr
+            For Each Side As BinaryTreeNode(Of Byte).ChildSide In Dictionary(CurrByte)
+                CompSeq.Enqueue(Side)
+            Next Side
         Loop
         Do Until CompSeq.LongCount Mod 8 = 0
             CompSeq.Enqueue(0)
