@@ -15,12 +15,12 @@ Module Tester
     ''' from 0.
     ''' </summary>
     Public Sub Main()
-        Dim VG As GalaxyGraphics = TestGalaxyGraphicsLoad()
-        For I As Integer = 1 To VG.MaskTiles.Count
-            VG.MaskTiles(I - 1).ToFile(TestRoot + "fBitmap\mask" + CStr(I - 1) + ".bmp")
+        Dim GG As GalaxyGraphics = TestGalaxyGraphicsLoad()
+        For I As Integer = 1 To GG.MaskTiles.Count
+            GG.MaskTiles(I - 1).ToFile(TestRoot + "fBitmap\mask" + CStr(I - 1) + ".bmp")
         Next
-        For I As Integer = 1 To VG.Sprites.Count
-            VG.Sprites(I - 1).Image.ToFile(TestRoot + "fBitmap\sprt" + CStr(I - 1) + ".bmp")
+        For I As Integer = 1 To GG.Sprites.Count
+            GG.Sprites(I - 1).Image.ToFile(TestRoot + "fBitmap\sprt" + CStr(I - 1) + ".bmp")
         Next
     End Sub
     ''' <summary>
