@@ -1,6 +1,6 @@
 Public Class GalaxyB800
     Public HSize As UShort      'Horizontal size of B800 text in chars
-    Public VSize As UShort      'Veric size of B800 text in chars
+    Public VSize As UShort      'Vertical size of B800 text in chars
     Public Data(,) As GalaxyB800Char       'X, Y
 
     'For use when creating a new B800 text

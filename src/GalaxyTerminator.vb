@@ -1,7 +1,7 @@
 Public Class GalaxyTerminator
     '[Header]
     Public HSize As UShort      'Horizontal size of terminator in bytes
-    Public VSize As UShort      'Veric size of terminator in pixels
+    Public VSize As UShort      'Vertical size of terminator in pixels
     '[Data]
     Public Data(,) As Byte      '[X][Y]
 

@@ -154,7 +154,7 @@ End Enum
 
 
 ''' <summary>
-'''   Properties (for next-generation formatis (Episode 4)).
+'''   Properties (for next-generation formats (Episode 4)).
 '''   Previously they were “instances” in EpisodeK text maps.
 ''' </summary>
 Public Enum GalaxyTileProps As Byte
