@@ -362,7 +362,7 @@ Partial Public Class GalaxyGraphics
         If Data Is Nothing Then Return Nothing
         Dim Screen As New GalaxyB800(80, CUShort(Data.Length \ 160))
         For Y = 0 To Screen.VSize - 1
-            For X = 0 To 79
+            For X = 0 To Screen.HSize - 1
                 Dim Code As Byte = ReadByte(Data), Attribute As Byte = ReadByte(Data)
                 Screen.Data(X, Y) = New GalaxyB800.GalaxyB800Char With {.Character = Chr(Code), .BackColor = Attribute \ 16, .ForeColor = Attribute Mod 16}
             Next
